@@ -136,15 +136,15 @@ Public Class labresult_resulteditlogview_aspx
         Dim dateTimePickerLink As HtmlLink = __BuildControlDateTimePickerLink()
         parser.AddParsedSubObject(dateTimePickerLink)
         ' Resource slices must tile the string resource without gaps. This one covers offsets 0 to
-        ' 619, and the next starts at 620 and runs 6017 characters to 6636. Editing the markup
+        ' 4, and the next starts at 5 and runs 234 characters to 238. Editing the markup
         ' changes these offsets together with the resource.
-        parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(0, 620, True))
+        parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(0, 5, True))
         ' This stylesheet is emitted after the first resource slice, not with the other links.
         ' Moving it changes where it falls in the cascade.
         Dim paginationLink As HtmlLink = __BuildControlPaginationLink()
         parser.AddParsedSubObject(paginationLink)
-        ' This slice ends at 6636, so the next slice in the panel content starts at 6637.
-        parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(620, 6017, True))
+        ' This slice ends at 238, so the next slice in the panel content starts at 239.
+        parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(5, 234, True))
         Return head
     End Function
 
@@ -289,12 +289,12 @@ Public Class labresult_resulteditlogview_aspx
         parser.AddParsedSubObject(New LiteralControl(vbCrLf & "                "))
         Dim cancelReasonParam As HtmlInputHidden = __BuildControlhdnCancelReasonParam()
         parser.AddParsedSubObject(cancelReasonParam)
-        ' Slice from 6637 to 7419. The next slice starts at 7420 (6637 + 783).
-        parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(6637, 783, True))
+        ' Slice from 239 to 427. The next slice starts at 428 (239 + 189).
+        parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(239, 189, True))
         Dim printArea As HtmlGenericControl = __BuildControlPrintAreaDiv()
         parser.AddParsedSubObject(printArea)
-        ' Slice from 7420 to 7851, closing on the markup that opens the first button cell.
-        parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(7420, 432, True))
+        ' Slice from 428 to 671, closing on the markup that opens the first button cell.
+        parser.AddParsedSubObject(Me.CreateResourceBasedLiteralControl(428, 244, True))
         Dim moveFirst As HtmlInputButton = __BuildControlbtnMoveFirst()
         parser.AddParsedSubObject(moveFirst)
         ' These literals close and open the table cells around each button. They must stay
