@@ -29,7 +29,7 @@ as_postgres() { su postgres -c "psql -v ON_ERROR_STOP=1 -qtAc \"$1\""; }
     as_postgres "CREATE ROLE labresult LOGIN PASSWORD 'labresult'"
 [ "$(as_postgres "SELECT 1 FROM pg_database WHERE datname = 'labresult'")" = 1 ] ||
     as_postgres "CREATE DATABASE labresult OWNER labresult"
-PGPASSWORD=labresult psql -h 127.0.0.1 -U labresult -d labresult -q -v ON_ERROR_STOP=1 -f db/schema.sql
+PGPASSWORD=labresult PGOPTIONS="-c client_min_messages=warning" psql -h 127.0.0.1 -U labresult -d labresult -q -v ON_ERROR_STOP=1 -f db/schema.sql
 
 [ -f "$RUN/nginx.pid" ] && kill "$(cat "$RUN/nginx.pid")" 2>/dev/null || true
 [ -f "$RUN/fastcgi.pid" ] && kill "$(cat "$RUN/fastcgi.pid")" 2>/dev/null || true
@@ -62,7 +62,7 @@ nginx -c "$RUN/nginx.conf"
 
 page="http://127.0.0.1:$PORT/LabResult/ResultEditLogView.aspx"
 for _ in $(seq 60); do
-    curl -s -o /dev/null "$page?ResultType=A" && break
+    curl -sf -o /dev/null "$page?ResultType=A" && break
     sleep 1
 done
 echo "The result edit log page: $page?ResultType=N&BmcSlno=...&BmcCnt=...&TestPdCode=...&MainPdCode=...&EditDate=..."

@@ -182,7 +182,7 @@ Partial Public Class LabResult_ResultEditLogView
                     _FileData = _FileData.Replace("[PriChkedDate]", "")
                 End If
 
-                ' The cancel date is filled only when the action is Cancel.
+                ' The cancel date is filled only when the action is Cancel, and blanked otherwise.
                 If _row(0).Item("ActionName") = "Cancel" Then
                     If Not IsDBNull(_row(0).Item("TSD_EDDATE")) Then
                         _FileData = _FileData.Replace("[CanceDate]", _genFile.GetDateString(_row(0).Item("TSD_EDDATE"), "dd/MM/yyyy hh:mm:ss tt"))
@@ -190,6 +190,7 @@ Partial Public Class LabResult_ResultEditLogView
                         _FileData = _FileData.Replace("[CanceDate]", "")
                     End If
                 End If
+                _FileData = _FileData.Replace("[CanceDate]", "")
 
                 _FileData = _FileData.Replace("[User]", Server.HtmlEncode(IIf(IsDBNull(_row(0).Item("Edituser")), "", _row(0).Item("Edituser"))))
                 _FileData = _FileData.Replace("[Action]", Server.HtmlEncode(IIf(IsDBNull(_row(0).Item("ActionName")), "", _row(0).Item("ActionName"))))

@@ -109,8 +109,8 @@ Partial Public Class LabResult_ResultEditLogView
                             End If
 
 
-                            ' [CanceDate] is only replaced for "Cancel" entries. For any other
-                            ' action the token text stays in the output.
+                            ' [CanceDate] gets the edit date for "Cancel" entries and is blanked
+                            ' for any other action.
                             If drnum(0)("ActionName") = "Cancel" Then
                                 If Not IsDBNull(drnum(0)("TSD_EDDATE")) Then
                                     result = result.Replace("[CanceDate]", New GenFunction().GetDateString(drnum(0)("TSD_EDDATE"), "dd/MM/yyyy hh:mm:ss tt"))
@@ -119,6 +119,7 @@ Partial Public Class LabResult_ResultEditLogView
                                 End If
 
                             End If
+                            result = result.Replace("[CanceDate]", "")
                             ' The edit user, action and reason are filled for every entry,
                             ' cancelled or not.
                             result = result.Replace("[User]", EncodeField(drnum(0)("Edituser")))
@@ -236,6 +237,7 @@ Partial Public Class LabResult_ResultEditLogView
                                 End If
 
                             End If
+                            result = result.Replace("[CanceDate]", "")
                             result = result.Replace("[User]", EncodeField(drnum(0)("Edituser")))
                             result = result.Replace("[Action]", EncodeField(drnum(0)("ActionName")))
                             result = result.Replace("[Reason]", EncodeField(drnum(0)("TSC_REASON")))
@@ -351,6 +353,7 @@ Partial Public Class LabResult_ResultEditLogView
                                 End If
 
                             End If
+                            result = result.Replace("[CanceDate]", "")
                             result = result.Replace("[User]", EncodeField(drnum(0)("Edituser")))
                             result = result.Replace("[Action]", EncodeField(drnum(0)("ActionName")))
                             result = result.Replace("[Reason]", EncodeField(drnum(0)("TSC_REASON")))
@@ -466,6 +469,7 @@ Partial Public Class LabResult_ResultEditLogView
                                 End If
 
                             End If
+                            result = result.Replace("[CanceDate]", "")
                             result = result.Replace("[User]", EncodeField(drnum(0)("Edituser")))
                             result = result.Replace("[Action]", EncodeField(drnum(0)("ActionName")))
                             result = result.Replace("[Reason]", EncodeField(drnum(0)("TSC_REASON")))
