@@ -68,11 +68,10 @@ Public Class ReportLogTests
         Dim page = LogPage.Open(Query("U", line))
 
         Assert.Equal("Urine Routine", page.Field("logTestName"))
-        Dim cells = Function(shown As LogPage) String.Join("|", Regex.Matches(ResultData(shown), "<t[dh][^>]*>([^<]*)</t[dh]>").Select(Function(cell) cell.Groups(1).Value).Where(Function(text) text <> ""))
-        Assert.Equal("Pus Cells|RBC Cells|Epith Cells|Crystal Cells|Cast Cells|Parasite Cells|2-4|Nil|1-2|Calcium oxalate|Nil|Nil|Remarks:|Clear", cells(page))
-        StepThroughTwoVersions(page, cells)
+        Assert.Equal("Pus Cells|RBC Cells|Epith Cells|Crystal Cells|Cast Cells|Parasite Cells|2-4|Nil|1-2|Calcium oxalate|Nil|Nil|Remarks:|Clear", ResultCells(page))
+        StepThroughTwoVersions(page, AddressOf ResultCells)
         page.Click("btnMoveLast")
-        Assert.Equal("Pus Cells|RBC Cells|Epith Cells|Crystal Cells|Cast Cells|Parasite Cells|8-10|Nil|1-2|Nil|Granular|Nil|Remarks:", cells(page))
+        Assert.Equal("Pus Cells|RBC Cells|Epith Cells|Crystal Cells|Cast Cells|Parasite Cells|8-10|Nil|1-2|Nil|Granular|Nil|Remarks:", ResultCells(page))
     End Sub
 
     <Fact>
@@ -83,11 +82,10 @@ Public Class ReportLogTests
         Dim page = LogPage.Open(Query("D", line))
 
         Assert.Equal("Differential Count", page.Field("logTestName"))
-        Dim cells = Function(shown As LogPage) String.Join("|", Regex.Matches(ResultData(shown), "<t[dh][^>]*>([^<]*)</t[dh]>").Select(Function(cell) WebUtility.HtmlDecode(cell.Groups(1).Value)).Where(Function(text) text <> ""))
-        Assert.Equal("Nuetro|Lymph|Eosin|Mono|Baso|Blast|P.Myelo|Myelo|M.Myelo|Stab|60|30|4|5|1|0|0|0|0|0|Others : Toxic granules", cells(page))
-        StepThroughTwoVersions(page, cells)
+        Assert.Equal("Nuetro|Lymph|Eosin|Mono|Baso|Blast|P.Myelo|Myelo|M.Myelo|Stab|60|30|4|5|1|0|0|0|0|0|Others : Toxic granules", ResultCells(page))
+        StepThroughTwoVersions(page, AddressOf ResultCells)
         page.Click("btnMoveLast")
-        Assert.EndsWith("|62|28|4|5|1|0|0|0|0|0|Others : <none>", cells(page))
+        Assert.EndsWith("|62|28|4|5|1|0|0|0|0|0|Others : <none>", ResultCells(page))
     End Sub
 
     <Fact>
@@ -139,6 +137,11 @@ Public Class ReportLogTests
     ''' <summary>The result table drawn into the template's [LabresultData] cell.</summary>
     Private Shared Function ResultData(ByVal page As LogPage) As String
         Return Regex.Match(page.PrintArea, "id=""logResultData"">(.*)</td></tr>\s*</table>\s*<table class=""LogUsers""", RegexOptions.Singleline).Groups(1).Value
+    End Function
+
+    ''' <summary>The non-empty cells of the result table, decoded and joined by "|".</summary>
+    Private Shared Function ResultCells(ByVal page As LogPage) As String
+        Return String.Join("|", Regex.Matches(ResultData(page), "<t[dh][^>]*>([^<]*)</t[dh]>").Select(Function(cell) WebUtility.HtmlDecode(cell.Groups(1).Value)).Where(Function(text) text <> ""))
     End Function
 
     Private Shared Function RepositoryRoot() As String
