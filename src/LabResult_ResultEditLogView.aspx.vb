@@ -34,7 +34,6 @@ Partial Public Class LabResult_ResultEditLogView
                 Case "N", "X", "I"
                     DrowLog_NormalValueEdit(Request.Item("BmcSlno"))
                 Case "A", "B"
-                Case "C"
                 Case "D"
                     DrawDlogPrint(Request.Item("BmcSlno"), Request.Item("BmcCnt"), Request.Item("TestPdCode"))
                 Case "F"

@@ -23,8 +23,8 @@ Public Class MicrobiologyLogTests
         Return line
     End Function
 
-    Private Shared Function Query(ByVal line As String, ByVal version As Integer, Optional ByVal editDate As String = "02/12/2026 10:00:00 AM") As String
-        Return "ResultType=M&BmcSlno=" & line & "&BmcCnt=1&TestPdCode=CUL&EditDate=" & Uri.EscapeDataString(editDate) & "&slno=" & version
+    Private Shared Function Query(ByVal line As String, ByVal version As Integer, Optional ByVal editDate As String = "02/12/2026 10:00:00 AM", Optional ByVal resultType As String = "M") As String
+        Return "ResultType=" & resultType & "&BmcSlno=" & line & "&BmcCnt=1&TestPdCode=CUL&EditDate=" & Uri.EscapeDataString(editDate) & "&slno=" & version
     End Function
 
     <Fact>
@@ -71,7 +71,8 @@ Public Class MicrobiologyLogTests
 
     <Fact>
     Public Sub TheButtonsStepThroughTheVersionsAndStopAtTheFirstAndTheLast()
-        Dim page = LogPage.Open(Query(SeedCulture(), 1))
+        Dim page = LogPage.Open(Query(SeedCulture(), 1, resultType:="C"))
+        Assert.Equal("03/12/2026 03:30:00 PM", page.Field("logEditDate"))
 
         page.Click("btnMoveNext")
         Assert.Equal("04/12/2026 08:00:00 AM", page.Field("logEditDate"))
