@@ -30,7 +30,7 @@ CREATE TABLE IF NOT EXISTS normal_value_edit_log (
     tsd_checkdate   timestamp(0),
     fchkuser        varchar(60),
     tsd_fcheckdate  timestamp(0),
-    actionname      varchar(30) NOT NULL,
+    actionname      varchar(30),
     edituser        varchar(60),
     tsc_reason      varchar(500),
     PRIMARY KEY (bmc_slno, bmc_cnt, test_pd_code, main_pd_code, tsd_eddate)
@@ -86,11 +86,11 @@ CREATE TABLE IF NOT EXISTS micro_result_log (
     bmc_slno       varchar(20) NOT NULL,
     bmc_cnt        varchar(10) NOT NULL,
     test_pd_code   varchar(20) NOT NULL,
-    testname       varchar(100) NOT NULL,
-    testgroupname  varchar(100) NOT NULL,
+    testname       varchar(100),
+    testgroupname  varchar(100),
     lt_code        varchar(20),
-    mic_desc       varchar(100) NOT NULL,
-    smc_desc       varchar(100) NOT NULL,
+    mic_desc       varchar(100),
+    smc_desc       varchar(100),
     mrc_smear      text,
     mrc_fluidtype  varchar(100),
     mrc_remarks    text,
@@ -100,7 +100,7 @@ CREATE TABLE IF NOT EXISTS micro_result_log (
     edituser       varchar(60),
     entereduser    varchar(60),
     checkuser      varchar(60),
-    doneby         varchar(60) NOT NULL,
+    doneby         varchar(60),
     PRIMARY KEY (mrc_slno, mrd_eddate)
 );
 CREATE TABLE IF NOT EXISTS micro_organism_log (

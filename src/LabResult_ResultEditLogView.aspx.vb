@@ -130,7 +130,7 @@ Partial Public Class LabResult_ResultEditLogView
             ' On the first draw, hidCount is empty and the row is matched by edit date. After
             ' that, the row number stored in hidCount decides which row is shown.
             If hidCount.Value.Trim.Length <= 0 Then
-                _row = _dt.Select("[TSD_EDDATE]='" & _date & "'")
+                _row = _dt.Select("[TSD_EDDATE]>=#" & _date.ToString("MM/dd/yyyy HH:mm:ss", CultureInfo.InvariantCulture) & "# AND [TSD_EDDATE]<#" & _date.AddSeconds(1).ToString("MM/dd/yyyy HH:mm:ss", CultureInfo.InvariantCulture) & "#")
             Else
                 ' Val returns 0 for non-numeric text, so a bad hidCount matches no row unless a
                 ' row is numbered 0.
@@ -182,7 +182,7 @@ Partial Public Class LabResult_ResultEditLogView
                 End If
 
                 ' The cancel date is filled only when the action is Cancel, and blanked otherwise.
-                If _row(0).Item("ActionName") = "Cancel" Then
+                If _row(0).Item("ActionName").ToString() = "Cancel" Then
                     If Not IsDBNull(_row(0).Item("TSD_EDDATE")) Then
                         _FileData = _FileData.Replace("[CanceDate]", _genFile.GetDateString(_row(0).Item("TSD_EDDATE"), "dd/MM/yyyy hh:mm:ss tt"))
                     Else

@@ -69,11 +69,11 @@ Partial Class LabResult_ResultEditLogView
                 If DtResult.Rows.Count > 0 Then
                     DtTests = New DataView(DtResult).ToTable(True, "TESTGROUPNAME", "LT_CODE")
 
-                    strPath = strPath.Replace("[TestName]", HtmlText(CStr(DtResult.Rows(0)("TESTNAME"))))
+                    strPath = strPath.Replace("[TestName]", HtmlText(DtResult.Rows(0)("TESTNAME")))
 
-                    strPath = strPath.Replace("[InvestigationName]", HtmlText(CStr(DtResult.Rows(0)("MIC_DESC"))))
+                    strPath = strPath.Replace("[InvestigationName]", HtmlText(DtResult.Rows(0)("MIC_DESC")))
 
-                    strPath = strPath.Replace("[SpecimenName]", HtmlText(CStr(DtResult.Rows(0)("SMC_DESC"))))
+                    strPath = strPath.Replace("[SpecimenName]", HtmlText(DtResult.Rows(0)("SMC_DESC")))
                     ' When a field is null, the label, the colon and the value are all blanked, so
                     ' no empty "Label :" line appears.
                     If Not IsDBNull(DtResult.Rows(0)("MRC_SMEAR")) Then
@@ -108,7 +108,7 @@ Partial Class LabResult_ResultEditLogView
                     If (DtResult.Rows(0)("TSC_CHECKED") = "P") Then
                         strPath = strPath.Replace("[TestGroup]", HtmlText(DtResult.Rows(0)("TESTGROUPNAME")) & "(PROVISIONAL RESULT)")
                     Else
-                        strPath = strPath.Replace("[TestGroup]", HtmlText(CStr(DtResult.Rows(0)("TESTGROUPNAME"))))
+                        strPath = strPath.Replace("[TestGroup]", HtmlText(DtResult.Rows(0)("TESTGROUPNAME")))
 
                     End If
                     strPath = strPath.Replace("[EditDate]", HtmlText(If(IsDBNull(DtResult.Rows(0)("MRD_EDDATE")), "", DtResult.Rows(0)("MRD_EDDATE"))))
@@ -117,7 +117,7 @@ Partial Class LabResult_ResultEditLogView
                     strPath = strPath.Replace("[EditedBy]", HtmlText(If(IsDBNull(DtResult.Rows(0)("EditUser")), "", DtResult.Rows(0)("EditUser"))))
                     strPath = strPath.Replace("[EnteredBy]", HtmlText(If(IsDBNull(DtResult.Rows(0)("EnteredUser")), "", DtResult.Rows(0)("EnteredUser"))))
                     strPath = strPath.Replace("[CheckedBy]", HtmlText(If(IsDBNull(DtResult.Rows(0)("CheckUser")), "", DtResult.Rows(0)("CheckUser"))))
-                    strPath = strPath.Replace("[Doneby]", HtmlText(CStr(DtResult.Rows(0)("DONEBY"))))
+                    strPath = strPath.Replace("[Doneby]", HtmlText(DtResult.Rows(0)("DONEBY")))
 
                 End If
 
@@ -247,8 +247,9 @@ Partial Class LabResult_ResultEditLogView
             ' The filled template is written as raw HTML into the print area.
             PrintAreaDiv.InnerHtml = strPath
         Catch ex As Exception
-            ' Any failure is logged and swallowed, so the print area keeps whatever content it had
-            ' before.
+            ' Any failure shows the error popup and is logged, and the print area keeps whatever
+            ' content it had before.
+            _genFun.RunScript(Me, "ShowError('Error','Error on loading list');")
             _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
 

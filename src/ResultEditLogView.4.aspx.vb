@@ -49,7 +49,7 @@ Partial Class LabResult_ResultEditLogView
 
             Dim dr() As DataRow
             If hidCount.Value.Trim.Length <= 0 Then
-                dr = dt.Select("[HPD_EDDATE]='" & dDateTime & "'")
+                dr = dt.Select("[HPD_EDDATE]>=#" & dDateTime.ToString("MM/dd/yyyy HH:mm:ss", CultureInfo.InvariantCulture) & "# AND [HPD_EDDATE]<#" & dDateTime.AddSeconds(1).ToString("MM/dd/yyyy HH:mm:ss", CultureInfo.InvariantCulture) & "#")
             Else
                 dr = dt.Select("[rownum]='" & Val(hidCount.Value.Trim) & "'")
             End If
@@ -105,7 +105,7 @@ Partial Class LabResult_ResultEditLogView
                     If IsDBNull(dr(0)("HPC_HISTORY")) Then
                         strhtml = strhtml.Replace("[ClinicalHistory]", "")
                     Else
-                        strhtml = strhtml.Replace("[ClinicalHistory]", dr(0)("HPC_HISTORY"))
+                        strhtml = strhtml.Replace("[ClinicalHistory]", HttpUtility.HtmlEncode(dr(0)("HPC_HISTORY").ToString()))
                     End If
                 Else
                     strhtml = strhtml.Replace("[ClinicalH]", "display:none;")
@@ -118,7 +118,7 @@ Partial Class LabResult_ResultEditLogView
                     If IsDBNull(dr(0)("HPC_CLINICAL")) Then
                         strhtml = strhtml.Replace("[ClinicalImpression]", "")
                     Else
-                        strhtml = strhtml.Replace("[ClinicalImpression]", dr(0)("HPC_CLINICAL"))
+                        strhtml = strhtml.Replace("[ClinicalImpression]", HttpUtility.HtmlEncode(dr(0)("HPC_CLINICAL").ToString()))
                     End If
                 Else
                     strhtml = strhtml.Replace("[ClinicalI]", "display:none;")
@@ -131,7 +131,7 @@ Partial Class LabResult_ResultEditLogView
                     If IsDBNull(dr(0)("HPC_MACROSCOPIC")) Then
                         strhtml = strhtml.Replace("[GrossDescription]", "")
                     Else
-                        strhtml = strhtml.Replace("[GrossDescription]", dr(0)("HPC_MACROSCOPIC"))
+                        strhtml = strhtml.Replace("[GrossDescription]", HttpUtility.HtmlEncode(dr(0)("HPC_MACROSCOPIC").ToString()))
                     End If
                 Else
                     strhtml = strhtml.Replace("[GrosDesc]", "display:none;")
@@ -144,7 +144,7 @@ Partial Class LabResult_ResultEditLogView
                     If IsDBNull(dr(0)("HPC_MICROSCOPIC")) Then
                         strhtml = strhtml.Replace("[MicroDescription]", "")
                     Else
-                        strhtml = strhtml.Replace("[MicroDescription]", dr(0)("HPC_MICROSCOPIC"))
+                        strhtml = strhtml.Replace("[MicroDescription]", HttpUtility.HtmlEncode(dr(0)("HPC_MICROSCOPIC").ToString()))
                     End If
                 Else
                     strhtml = strhtml.Replace("[MicroD]", "display:none;")
@@ -157,7 +157,7 @@ Partial Class LabResult_ResultEditLogView
                     If IsDBNull(dr(0)("HPC_DIAGNOSIS")) Then
                         strhtml = strhtml.Replace("[Daignosis]", "")
                     Else
-                        strhtml = strhtml.Replace("[Daignosis]", dr(0)("HPC_DIAGNOSIS"))
+                        strhtml = strhtml.Replace("[Daignosis]", HttpUtility.HtmlEncode(dr(0)("HPC_DIAGNOSIS").ToString()))
                     End If
                 Else
                     strhtml = strhtml.Replace("[DiagH]", "display:none;")
@@ -167,13 +167,13 @@ Partial Class LabResult_ResultEditLogView
 
                 If dtSettings.Rows(7)("HPC_STATUS") = "Y" Then
                     If Not IsDBNull(dr(0)("HDC_COMMENT")) Then
-                        strhtml = strhtml.Replace("[Comment]", dr(0)("HDC_COMMENT"))
+                        strhtml = strhtml.Replace("[Comment]", HttpUtility.HtmlEncode(dr(0)("HDC_COMMENT").ToString()))
                     Else
                         strhtml = strhtml.Replace("[Comment]", "")
                     End If
 
                     If Not IsDBNull(dr(0)("HDC_COMMENTDETL")) Then
-                        strhtml = strhtml.Replace("[CommentDetl]", dr(0)("HDC_COMMENTDETL"))
+                        strhtml = strhtml.Replace("[CommentDetl]", HttpUtility.HtmlEncode(dr(0)("HDC_COMMENTDETL").ToString()))
                     Else
                         strhtml = strhtml.Replace("[CommentDetl]", "")
                     End If
@@ -185,7 +185,7 @@ Partial Class LabResult_ResultEditLogView
 
 
                 If Not IsDBNull(dr(0)("HDC_ADDITIONAL")) Then
-                    strhtml = strhtml.Replace("[AditionalCommets]", dr(0)("HDC_ADDITIONAL"))
+                    strhtml = strhtml.Replace("[AditionalCommets]", HttpUtility.HtmlEncode(dr(0)("HDC_ADDITIONAL").ToString()))
                 Else
                     strhtml = strhtml.Replace("[AditionalCommets]", "")
                 End If

@@ -47,12 +47,12 @@ Partial Class LabResult_ResultEditLogView
 
                             dttsett = BLL.GetHistopathologySettings()
                             If IsDBNull(drXray(0)("HPC_DOCTOR")) = False Then
-                                Str = Str.Replace("[RefDoc]", drXray(0)("HPC_DOCTOR"))
+                                Str = Str.Replace("[RefDoc]", HttpUtility.HtmlEncode(drXray(0)("HPC_DOCTOR").ToString()))
                             Else
                                 Str = Str.Replace("[RefDoc]", "")
                             End If
                             If IsDBNull(drXray(0)("HDC_HOSP")) = False Then
-                                Str = Str.Replace("[Hospital]", drXray(0)("HDC_HOSP"))
+                                Str = Str.Replace("[Hospital]", HttpUtility.HtmlEncode(drXray(0)("HDC_HOSP").ToString()))
                             Else
                                 Str = Str.Replace("[Hospital]", "")
                             End If
@@ -67,7 +67,7 @@ Partial Class LabResult_ResultEditLogView
                                 Str = Str.Replace("[ReportOn]", "")
                             End If
                             If IsDBNull(drXray(0)("LAB_NO")) = False Then
-                                Str = Str.Replace("[LabNo]", drXray(0)("LAB_NO"))
+                                Str = Str.Replace("[LabNo]", HttpUtility.HtmlEncode(drXray(0)("LAB_NO").ToString()))
                             Else
                                 Str = Str.Replace("[LabNo]", "")
                             End If
@@ -76,7 +76,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_SPECIMEN")) = True Then
                                     Str = Str.Replace("[NoOfSpecimen]", "")
                                 Else
-                                    Str = Str.Replace("[NoOfSpecimen]", drXray(0)("HPC_SPECIMEN"))
+                                    Str = Str.Replace("[NoOfSpecimen]", HttpUtility.HtmlEncode(drXray(0)("HPC_SPECIMEN").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[specimen]", "display:none;")
@@ -88,7 +88,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_HISTORY")) = True Then
                                     Str = Str.Replace("[ClinicalHistory]", "")
                                 Else
-                                    Str = Str.Replace("[ClinicalHistory]", drXray(0)("HPC_HISTORY"))
+                                    Str = Str.Replace("[ClinicalHistory]", HttpUtility.HtmlEncode(drXray(0)("HPC_HISTORY").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[ClinicalH]", "display:none;")
@@ -100,7 +100,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_CLINICAL")) = True Then
                                     Str = Str.Replace("[ClinicalImpression]", "")
                                 Else
-                                    Str = Str.Replace("[ClinicalImpression]", drXray(0)("HPC_CLINICAL"))
+                                    Str = Str.Replace("[ClinicalImpression]", HttpUtility.HtmlEncode(drXray(0)("HPC_CLINICAL").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[ClinicalI]", "display:none;")
@@ -112,7 +112,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_MACROSCOPIC")) = True Then
                                     Str = Str.Replace("[GrossDescription]", "")
                                 Else
-                                    Str = Str.Replace("[GrossDescription]", drXray(0)("HPC_MACROSCOPIC"))
+                                    Str = Str.Replace("[GrossDescription]", HttpUtility.HtmlEncode(drXray(0)("HPC_MACROSCOPIC").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[GrosDesc]", "display:none;")
@@ -124,7 +124,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_MICROSCOPIC")) = True Then
                                     Str = Str.Replace("[MicroDescription]", "")
                                 Else
-                                    Str = Str.Replace("[MicroDescription]", drXray(0)("HPC_MICROSCOPIC"))
+                                    Str = Str.Replace("[MicroDescription]", HttpUtility.HtmlEncode(drXray(0)("HPC_MICROSCOPIC").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[MicroD]", "display:none;")
@@ -136,7 +136,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_DIAGNOSIS")) = True Then
                                     Str = Str.Replace("[Daignosis]", "")
                                 Else
-                                    Str = Str.Replace("[Daignosis]", drXray(0)("HPC_DIAGNOSIS"))
+                                    Str = Str.Replace("[Daignosis]", HttpUtility.HtmlEncode(drXray(0)("HPC_DIAGNOSIS").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[DiagH]", "display:none;")
@@ -145,12 +145,12 @@ Partial Class LabResult_ResultEditLogView
                             End If
                             If dttsett.Rows(7)("HPC_STATUS") = "Y" Then
                                 If IsDBNull(drXray(0)("HDC_COMMENT")) = False Then
-                                    Str = Str.Replace("[Comment]", drXray(0)("HDC_COMMENT"))
+                                    Str = Str.Replace("[Comment]", HttpUtility.HtmlEncode(drXray(0)("HDC_COMMENT").ToString()))
                                 Else
                                     Str = Str.Replace("[Comment]", "")
                                 End If
                                 If IsDBNull(drXray(0)("HDC_COMMENTDETL")) = False Then
-                                    Str = Str.Replace("[CommentDetl]", drXray(0)("HDC_COMMENTDETL"))
+                                    Str = Str.Replace("[CommentDetl]", HttpUtility.HtmlEncode(drXray(0)("HDC_COMMENTDETL").ToString()))
                                 Else
                                     Str = Str.Replace("[CommentDetl]", "")
                                 End If
@@ -160,12 +160,12 @@ Partial Class LabResult_ResultEditLogView
                                 Str = Str.Replace("[CommentDetl]", "")
                             End If
                             If IsDBNull(drXray(0)("HDC_ADDITIONAL")) = False Then
-                                Str = Str.Replace("[AditionalCommets]", drXray(0)("HDC_ADDITIONAL"))
+                                Str = Str.Replace("[AditionalCommets]", HttpUtility.HtmlEncode(drXray(0)("HDC_ADDITIONAL").ToString()))
                             Else
                                 Str = Str.Replace("[AditionalCommets]", "")
                             End If
                             If IsDBNull(drXray(0)("DONE_BY")) = False Then
-                                Str = Str.Replace("[DoneBy]", drXray(0)("DONE_BY"))
+                                Str = Str.Replace("[DoneBy]", HttpUtility.HtmlEncode(drXray(0)("DONE_BY").ToString()))
                             Else
                                 Str = Str.Replace("[DoneBy]", "")
                             End If
@@ -175,7 +175,7 @@ Partial Class LabResult_ResultEditLogView
                                 Str = Str.Replace("[EditDate]", "")
                             End If
                             If IsDBNull(drXray(0)("EDUSNAME")) = False Then
-                                Str = Str.Replace("[EditBy]", drXray(0)("EDUSNAME"))
+                                Str = Str.Replace("[EditBy]", HttpUtility.HtmlEncode(drXray(0)("EDUSNAME").ToString()))
                             Else
                                 Str = Str.Replace("[EditBy]", "")
                             End If
@@ -271,12 +271,12 @@ Partial Class LabResult_ResultEditLogView
 
                             dttsett = BLL.GetHistopathologySettings()
                             If IsDBNull(drXray(0)("HPC_DOCTOR")) = False Then
-                                Str = Str.Replace("[RefDoc]", drXray(0)("HPC_DOCTOR"))
+                                Str = Str.Replace("[RefDoc]", HttpUtility.HtmlEncode(drXray(0)("HPC_DOCTOR").ToString()))
                             Else
                                 Str = Str.Replace("[RefDoc]", "")
                             End If
                             If IsDBNull(drXray(0)("HDC_HOSP")) = False Then
-                                Str = Str.Replace("[Hospital]", drXray(0)("HDC_HOSP"))
+                                Str = Str.Replace("[Hospital]", HttpUtility.HtmlEncode(drXray(0)("HDC_HOSP").ToString()))
                             Else
                                 Str = Str.Replace("[Hospital]", "")
                             End If
@@ -291,7 +291,7 @@ Partial Class LabResult_ResultEditLogView
                                 Str = Str.Replace("[ReportOn]", "")
                             End If
                             If IsDBNull(drXray(0)("LAB_NO")) = False Then
-                                Str = Str.Replace("[LabNo]", drXray(0)("LAB_NO"))
+                                Str = Str.Replace("[LabNo]", HttpUtility.HtmlEncode(drXray(0)("LAB_NO").ToString()))
                             Else
                                 Str = Str.Replace("[LabNo]", "")
                             End If
@@ -300,7 +300,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_SPECIMEN")) = True Then
                                     Str = Str.Replace("[NoOfSpecimen]", "")
                                 Else
-                                    Str = Str.Replace("[NoOfSpecimen]", drXray(0)("HPC_SPECIMEN"))
+                                    Str = Str.Replace("[NoOfSpecimen]", HttpUtility.HtmlEncode(drXray(0)("HPC_SPECIMEN").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[specimen]", "display:none;")
@@ -312,7 +312,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_HISTORY")) = True Then
                                     Str = Str.Replace("[ClinicalHistory]", "")
                                 Else
-                                    Str = Str.Replace("[ClinicalHistory]", drXray(0)("HPC_HISTORY"))
+                                    Str = Str.Replace("[ClinicalHistory]", HttpUtility.HtmlEncode(drXray(0)("HPC_HISTORY").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[ClinicalH]", "display:none;")
@@ -324,7 +324,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_CLINICAL")) = True Then
                                     Str = Str.Replace("[ClinicalImpression]", "")
                                 Else
-                                    Str = Str.Replace("[ClinicalImpression]", drXray(0)("HPC_CLINICAL"))
+                                    Str = Str.Replace("[ClinicalImpression]", HttpUtility.HtmlEncode(drXray(0)("HPC_CLINICAL").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[ClinicalI]", "display:none;")
@@ -336,7 +336,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_MACROSCOPIC")) = True Then
                                     Str = Str.Replace("[GrossDescription]", "")
                                 Else
-                                    Str = Str.Replace("[GrossDescription]", drXray(0)("HPC_MACROSCOPIC"))
+                                    Str = Str.Replace("[GrossDescription]", HttpUtility.HtmlEncode(drXray(0)("HPC_MACROSCOPIC").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[GrosDesc]", "display:none;")
@@ -348,7 +348,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_MICROSCOPIC")) = True Then
                                     Str = Str.Replace("[MicroDescription]", "")
                                 Else
-                                    Str = Str.Replace("[MicroDescription]", drXray(0)("HPC_MICROSCOPIC"))
+                                    Str = Str.Replace("[MicroDescription]", HttpUtility.HtmlEncode(drXray(0)("HPC_MICROSCOPIC").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[MicroD]", "display:none;")
@@ -360,7 +360,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_DIAGNOSIS")) = True Then
                                     Str = Str.Replace("[Daignosis]", "")
                                 Else
-                                    Str = Str.Replace("[Daignosis]", drXray(0)("HPC_DIAGNOSIS"))
+                                    Str = Str.Replace("[Daignosis]", HttpUtility.HtmlEncode(drXray(0)("HPC_DIAGNOSIS").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[DiagH]", "display:none;")
@@ -369,12 +369,12 @@ Partial Class LabResult_ResultEditLogView
                             End If
                             If dttsett.Rows(7)("HPC_STATUS") = "Y" Then
                                 If IsDBNull(drXray(0)("HDC_COMMENT")) = False Then
-                                    Str = Str.Replace("[Comment]", drXray(0)("HDC_COMMENT"))
+                                    Str = Str.Replace("[Comment]", HttpUtility.HtmlEncode(drXray(0)("HDC_COMMENT").ToString()))
                                 Else
                                     Str = Str.Replace("[Comment]", "")
                                 End If
                                 If IsDBNull(drXray(0)("HDC_COMMENTDETL")) = False Then
-                                    Str = Str.Replace("[CommentDetl]", drXray(0)("HDC_COMMENTDETL"))
+                                    Str = Str.Replace("[CommentDetl]", HttpUtility.HtmlEncode(drXray(0)("HDC_COMMENTDETL").ToString()))
                                 Else
                                     Str = Str.Replace("[CommentDetl]", "")
                                 End If
@@ -384,12 +384,12 @@ Partial Class LabResult_ResultEditLogView
                                 Str = Str.Replace("[CommentDetl]", "")
                             End If
                             If IsDBNull(drXray(0)("HDC_ADDITIONAL")) = False Then
-                                Str = Str.Replace("[AditionalCommets]", drXray(0)("HDC_ADDITIONAL"))
+                                Str = Str.Replace("[AditionalCommets]", HttpUtility.HtmlEncode(drXray(0)("HDC_ADDITIONAL").ToString()))
                             Else
                                 Str = Str.Replace("[AditionalCommets]", "")
                             End If
                             If IsDBNull(drXray(0)("DONE_BY")) = False Then
-                                Str = Str.Replace("[DoneBy]", drXray(0)("DONE_BY"))
+                                Str = Str.Replace("[DoneBy]", HttpUtility.HtmlEncode(drXray(0)("DONE_BY").ToString()))
                             Else
                                 Str = Str.Replace("[DoneBy]", "")
                             End If
@@ -399,7 +399,7 @@ Partial Class LabResult_ResultEditLogView
                                 Str = Str.Replace("[EditDate]", "")
                             End If
                             If IsDBNull(drXray(0)("EDUSNAME")) = False Then
-                                Str = Str.Replace("[EditBy]", drXray(0)("EDUSNAME"))
+                                Str = Str.Replace("[EditBy]", HttpUtility.HtmlEncode(drXray(0)("EDUSNAME").ToString()))
                             Else
                                 Str = Str.Replace("[EditBy]", "")
                             End If
@@ -505,12 +505,12 @@ Partial Class LabResult_ResultEditLogView
 
                             dttsett = BLL.GetHistopathologySettings()
                             If IsDBNull(drXray(0)("HPC_DOCTOR")) = False Then
-                                Str = Str.Replace("[RefDoc]", drXray(0)("HPC_DOCTOR"))
+                                Str = Str.Replace("[RefDoc]", HttpUtility.HtmlEncode(drXray(0)("HPC_DOCTOR").ToString()))
                             Else
                                 Str = Str.Replace("[RefDoc]", "")
                             End If
                             If IsDBNull(drXray(0)("HDC_HOSP")) = False Then
-                                Str = Str.Replace("[Hospital]", drXray(0)("HDC_HOSP"))
+                                Str = Str.Replace("[Hospital]", HttpUtility.HtmlEncode(drXray(0)("HDC_HOSP").ToString()))
                             Else
                                 Str = Str.Replace("[Hospital]", "")
                             End If
@@ -525,7 +525,7 @@ Partial Class LabResult_ResultEditLogView
                                 Str = Str.Replace("[ReportOn]", "")
                             End If
                             If IsDBNull(drXray(0)("LAB_NO")) = False Then
-                                Str = Str.Replace("[LabNo]", drXray(0)("LAB_NO"))
+                                Str = Str.Replace("[LabNo]", HttpUtility.HtmlEncode(drXray(0)("LAB_NO").ToString()))
                             Else
                                 Str = Str.Replace("[LabNo]", "")
                             End If
@@ -534,7 +534,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_SPECIMEN")) = True Then
                                     Str = Str.Replace("[NoOfSpecimen]", "")
                                 Else
-                                    Str = Str.Replace("[NoOfSpecimen]", drXray(0)("HPC_SPECIMEN"))
+                                    Str = Str.Replace("[NoOfSpecimen]", HttpUtility.HtmlEncode(drXray(0)("HPC_SPECIMEN").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[specimen]", "display:none;")
@@ -546,7 +546,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_HISTORY")) = True Then
                                     Str = Str.Replace("[ClinicalHistory]", "")
                                 Else
-                                    Str = Str.Replace("[ClinicalHistory]", drXray(0)("HPC_HISTORY"))
+                                    Str = Str.Replace("[ClinicalHistory]", HttpUtility.HtmlEncode(drXray(0)("HPC_HISTORY").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[ClinicalH]", "display:none;")
@@ -558,7 +558,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_CLINICAL")) = True Then
                                     Str = Str.Replace("[ClinicalImpression]", "")
                                 Else
-                                    Str = Str.Replace("[ClinicalImpression]", drXray(0)("HPC_CLINICAL"))
+                                    Str = Str.Replace("[ClinicalImpression]", HttpUtility.HtmlEncode(drXray(0)("HPC_CLINICAL").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[ClinicalI]", "display:none;")
@@ -570,7 +570,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_MACROSCOPIC")) = True Then
                                     Str = Str.Replace("[GrossDescription]", "")
                                 Else
-                                    Str = Str.Replace("[GrossDescription]", drXray(0)("HPC_MACROSCOPIC"))
+                                    Str = Str.Replace("[GrossDescription]", HttpUtility.HtmlEncode(drXray(0)("HPC_MACROSCOPIC").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[GrosDesc]", "display:none;")
@@ -582,7 +582,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_MICROSCOPIC")) = True Then
                                     Str = Str.Replace("[MicroDescription]", "")
                                 Else
-                                    Str = Str.Replace("[MicroDescription]", drXray(0)("HPC_MICROSCOPIC"))
+                                    Str = Str.Replace("[MicroDescription]", HttpUtility.HtmlEncode(drXray(0)("HPC_MICROSCOPIC").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[MicroD]", "display:none;")
@@ -594,7 +594,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_DIAGNOSIS")) = True Then
                                     Str = Str.Replace("[Daignosis]", "")
                                 Else
-                                    Str = Str.Replace("[Daignosis]", drXray(0)("HPC_DIAGNOSIS"))
+                                    Str = Str.Replace("[Daignosis]", HttpUtility.HtmlEncode(drXray(0)("HPC_DIAGNOSIS").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[DiagH]", "display:none;")
@@ -603,12 +603,12 @@ Partial Class LabResult_ResultEditLogView
                             End If
                             If dttsett.Rows(7)("HPC_STATUS") = "Y" Then
                                 If IsDBNull(drXray(0)("HDC_COMMENT")) = False Then
-                                    Str = Str.Replace("[Comment]", drXray(0)("HDC_COMMENT"))
+                                    Str = Str.Replace("[Comment]", HttpUtility.HtmlEncode(drXray(0)("HDC_COMMENT").ToString()))
                                 Else
                                     Str = Str.Replace("[Comment]", "")
                                 End If
                                 If IsDBNull(drXray(0)("HDC_COMMENTDETL")) = False Then
-                                    Str = Str.Replace("[CommentDetl]", drXray(0)("HDC_COMMENTDETL"))
+                                    Str = Str.Replace("[CommentDetl]", HttpUtility.HtmlEncode(drXray(0)("HDC_COMMENTDETL").ToString()))
                                 Else
                                     Str = Str.Replace("[CommentDetl]", "")
                                 End If
@@ -618,12 +618,12 @@ Partial Class LabResult_ResultEditLogView
                                 Str = Str.Replace("[CommentDetl]", "")
                             End If
                             If IsDBNull(drXray(0)("HDC_ADDITIONAL")) = False Then
-                                Str = Str.Replace("[AditionalCommets]", drXray(0)("HDC_ADDITIONAL"))
+                                Str = Str.Replace("[AditionalCommets]", HttpUtility.HtmlEncode(drXray(0)("HDC_ADDITIONAL").ToString()))
                             Else
                                 Str = Str.Replace("[AditionalCommets]", "")
                             End If
                             If IsDBNull(drXray(0)("DONE_BY")) = False Then
-                                Str = Str.Replace("[DoneBy]", drXray(0)("DONE_BY"))
+                                Str = Str.Replace("[DoneBy]", HttpUtility.HtmlEncode(drXray(0)("DONE_BY").ToString()))
                             Else
                                 Str = Str.Replace("[DoneBy]", "")
                             End If
@@ -633,7 +633,7 @@ Partial Class LabResult_ResultEditLogView
                                 Str = Str.Replace("[EditDate]", "")
                             End If
                             If IsDBNull(drXray(0)("EDUSNAME")) = False Then
-                                Str = Str.Replace("[EditBy]", drXray(0)("EDUSNAME"))
+                                Str = Str.Replace("[EditBy]", HttpUtility.HtmlEncode(drXray(0)("EDUSNAME").ToString()))
                             Else
                                 Str = Str.Replace("[EditBy]", "")
                             End If
@@ -737,12 +737,12 @@ Partial Class LabResult_ResultEditLogView
 
                             dttsett = BLL.GetHistopathologySettings()
                             If IsDBNull(drXray(0)("HPC_DOCTOR")) = False Then
-                                Str = Str.Replace("[RefDoc]", drXray(0)("HPC_DOCTOR"))
+                                Str = Str.Replace("[RefDoc]", HttpUtility.HtmlEncode(drXray(0)("HPC_DOCTOR").ToString()))
                             Else
                                 Str = Str.Replace("[RefDoc]", "")
                             End If
                             If IsDBNull(drXray(0)("HDC_HOSP")) = False Then
-                                Str = Str.Replace("[Hospital]", drXray(0)("HDC_HOSP"))
+                                Str = Str.Replace("[Hospital]", HttpUtility.HtmlEncode(drXray(0)("HDC_HOSP").ToString()))
                             Else
                                 Str = Str.Replace("[Hospital]", "")
                             End If
@@ -757,7 +757,7 @@ Partial Class LabResult_ResultEditLogView
                                 Str = Str.Replace("[ReportOn]", "")
                             End If
                             If IsDBNull(drXray(0)("LAB_NO")) = False Then
-                                Str = Str.Replace("[LabNo]", drXray(0)("LAB_NO"))
+                                Str = Str.Replace("[LabNo]", HttpUtility.HtmlEncode(drXray(0)("LAB_NO").ToString()))
                             Else
                                 Str = Str.Replace("[LabNo]", "")
                             End If
@@ -766,7 +766,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_SPECIMEN")) = True Then
                                     Str = Str.Replace("[NoOfSpecimen]", "")
                                 Else
-                                    Str = Str.Replace("[NoOfSpecimen]", drXray(0)("HPC_SPECIMEN"))
+                                    Str = Str.Replace("[NoOfSpecimen]", HttpUtility.HtmlEncode(drXray(0)("HPC_SPECIMEN").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[specimen]", "display:none;")
@@ -778,7 +778,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_HISTORY")) = True Then
                                     Str = Str.Replace("[ClinicalHistory]", "")
                                 Else
-                                    Str = Str.Replace("[ClinicalHistory]", drXray(0)("HPC_HISTORY"))
+                                    Str = Str.Replace("[ClinicalHistory]", HttpUtility.HtmlEncode(drXray(0)("HPC_HISTORY").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[ClinicalH]", "display:none;")
@@ -790,7 +790,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_CLINICAL")) = True Then
                                     Str = Str.Replace("[ClinicalImpression]", "")
                                 Else
-                                    Str = Str.Replace("[ClinicalImpression]", drXray(0)("HPC_CLINICAL"))
+                                    Str = Str.Replace("[ClinicalImpression]", HttpUtility.HtmlEncode(drXray(0)("HPC_CLINICAL").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[ClinicalI]", "display:none;")
@@ -802,7 +802,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_MACROSCOPIC")) = True Then
                                     Str = Str.Replace("[GrossDescription]", "")
                                 Else
-                                    Str = Str.Replace("[GrossDescription]", drXray(0)("HPC_MACROSCOPIC"))
+                                    Str = Str.Replace("[GrossDescription]", HttpUtility.HtmlEncode(drXray(0)("HPC_MACROSCOPIC").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[GrosDesc]", "display:none;")
@@ -814,7 +814,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_MICROSCOPIC")) = True Then
                                     Str = Str.Replace("[MicroDescription]", "")
                                 Else
-                                    Str = Str.Replace("[MicroDescription]", drXray(0)("HPC_MICROSCOPIC"))
+                                    Str = Str.Replace("[MicroDescription]", HttpUtility.HtmlEncode(drXray(0)("HPC_MICROSCOPIC").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[MicroD]", "display:none;")
@@ -826,7 +826,7 @@ Partial Class LabResult_ResultEditLogView
                                 If IsDBNull(drXray(0)("HPC_DIAGNOSIS")) = True Then
                                     Str = Str.Replace("[Daignosis]", "")
                                 Else
-                                    Str = Str.Replace("[Daignosis]", drXray(0)("HPC_DIAGNOSIS"))
+                                    Str = Str.Replace("[Daignosis]", HttpUtility.HtmlEncode(drXray(0)("HPC_DIAGNOSIS").ToString()))
                                 End If
                             Else
                                 Str = Str.Replace("[DiagH]", "display:none;")
@@ -835,12 +835,12 @@ Partial Class LabResult_ResultEditLogView
                             End If
                             If dttsett.Rows(7)("HPC_STATUS") = "Y" Then
                                 If IsDBNull(drXray(0)("HDC_COMMENT")) = False Then
-                                    Str = Str.Replace("[Comment]", drXray(0)("HDC_COMMENT"))
+                                    Str = Str.Replace("[Comment]", HttpUtility.HtmlEncode(drXray(0)("HDC_COMMENT").ToString()))
                                 Else
                                     Str = Str.Replace("[Comment]", "")
                                 End If
                                 If IsDBNull(drXray(0)("HDC_COMMENTDETL")) = False Then
-                                    Str = Str.Replace("[CommentDetl]", drXray(0)("HDC_COMMENTDETL"))
+                                    Str = Str.Replace("[CommentDetl]", HttpUtility.HtmlEncode(drXray(0)("HDC_COMMENTDETL").ToString()))
                                 Else
                                     Str = Str.Replace("[CommentDetl]", "")
                                 End If
@@ -850,12 +850,12 @@ Partial Class LabResult_ResultEditLogView
                                 Str = Str.Replace("[CommentDetl]", "")
                             End If
                             If IsDBNull(drXray(0)("HDC_ADDITIONAL")) = False Then
-                                Str = Str.Replace("[AditionalCommets]", drXray(0)("HDC_ADDITIONAL"))
+                                Str = Str.Replace("[AditionalCommets]", HttpUtility.HtmlEncode(drXray(0)("HDC_ADDITIONAL").ToString()))
                             Else
                                 Str = Str.Replace("[AditionalCommets]", "")
                             End If
                             If IsDBNull(drXray(0)("DONE_BY")) = False Then
-                                Str = Str.Replace("[DoneBy]", drXray(0)("DONE_BY"))
+                                Str = Str.Replace("[DoneBy]", HttpUtility.HtmlEncode(drXray(0)("DONE_BY").ToString()))
                             Else
                                 Str = Str.Replace("[DoneBy]", "")
                             End If
@@ -865,7 +865,7 @@ Partial Class LabResult_ResultEditLogView
                                 Str = Str.Replace("[EditDate]", "")
                             End If
                             If IsDBNull(drXray(0)("EDUSNAME")) = False Then
-                                Str = Str.Replace("[EditBy]", drXray(0)("EDUSNAME"))
+                                Str = Str.Replace("[EditBy]", HttpUtility.HtmlEncode(drXray(0)("EDUSNAME").ToString()))
                             Else
                                 Str = Str.Replace("[EditBy]", "")
                             End If

@@ -11,8 +11,8 @@ Partial Class LabResult_ResultEditLogView
     Private Sub DrawDlogInfo(ByVal BmcSlno As String)
 
         ' Fills the Log_Dtype.html template with one edit-log row, picked by the index in
-        ' hidCurrentSel, and writes it into PrintAreaDiv. Any exception is logged and PrintAreaDiv
-        ' is left unchanged.
+        ' hidCurrentSel, and writes it into PrintAreaDiv. Any exception shows the error popup, is
+        ' logged, and leaves PrintAreaDiv unchanged.
         Try
             Dim dtGen As New DataTable
             Dim dtTest As New DataTable
@@ -36,7 +36,7 @@ Partial Class LabResult_ResultEditLogView
             PatientInformation(BmcSlno, temp)
 
             ' Reads the table that DrawElogPrint stores. If it is not in ViewState, Rows(0) throws
-            ' and only the log entry is written.
+            ' and ends in the Catch.
             SerialDt = Me.ViewState("SerailsDts")
             ' A DBNull serial becomes an empty string before the lookup.
             success = If(IsDBNull(SerialDt.Rows(0).Item("DCC_SLNO")), "", SerialDt.Rows(0).Item("DCC_SLNO"))
@@ -108,6 +108,7 @@ Partial Class LabResult_ResultEditLogView
             ' placeholders, with only the patient details filled in.
             PrintAreaDiv.InnerHtml = temp
         Catch ex As Exception
+            _genFun.RunScript(Me, "ShowError('Error','Error on loading list');")
             _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
     End Sub

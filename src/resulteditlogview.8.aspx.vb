@@ -43,7 +43,7 @@ Partial Public Class LabResult_ResultEditLogView
                 TableLabReportData.Append("<table style='margin-top: 5px;width:40%;'    cellspacing='0' cellpadding='0' >")
                 TableLabReportData.Append("<thead> ")
                 TableLabReportData.Append("<tr> ")
-                TableLabReportData.Append("       <th colspan='9' nowrap width='" & "1%" & "' style='" & "text-align:left;font-size:10pt;" & "'><span style='" & "border-bottom:1px solid #ccc;padding-bottom:2px;" & "'>" & "PHYSICAL EXAMINATION" & "<span></th>")
+                TableLabReportData.Append("       <th colspan='9' nowrap width='" & "1%" & "' style='" & "text-align:left;font-size:10pt;" & "'><span style='" & "border-bottom:1px solid #ccc;padding-bottom:2px;" & "'>" & "PHYSICAL EXAMINATION" & "</span></th>")
                 TableLabReportData.Append("</tr>")
                 TableLabReportData.Append("</thead> ")
                 TableLabReportData.Append("<tbody> ")
@@ -261,6 +261,7 @@ Partial Public Class LabResult_ResultEditLogView
 
             PrintAreaDiv.InnerHtml = htmlTxt
         Catch ex As Exception
+            _genFun.RunScript(Me, "ShowError('Error','Error on loading list');")
             _genFun.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
     End Sub

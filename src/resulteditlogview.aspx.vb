@@ -111,7 +111,7 @@ Partial Public Class LabResult_ResultEditLogView
 
                             ' [CanceDate] gets the edit date for "Cancel" entries and is blanked
                             ' for any other action.
-                            If drnum(0)("ActionName") = "Cancel" Then
+                            If drnum(0)("ActionName").ToString() = "Cancel" Then
                                 If Not IsDBNull(drnum(0)("TSD_EDDATE")) Then
                                     result = result.Replace("[CanceDate]", New GenFunction().GetDateString(drnum(0)("TSD_EDDATE"), "dd/MM/yyyy hh:mm:ss tt"))
                                 Else
@@ -229,7 +229,7 @@ Partial Public Class LabResult_ResultEditLogView
                             Else
                                 result = result.Replace("[PriChkedDate]", "")
                             End If
-                            If drnum(0)("ActionName") = "Cancel" Then
+                            If drnum(0)("ActionName").ToString() = "Cancel" Then
                                 If Not IsDBNull(drnum(0)("TSD_EDDATE")) Then
                                     result = result.Replace("[CanceDate]", New GenFunction().GetDateString(drnum(0)("TSD_EDDATE"), "dd/MM/yyyy hh:mm:ss tt"))
                                 Else
@@ -345,7 +345,7 @@ Partial Public Class LabResult_ResultEditLogView
                             Else
                                 result = result.Replace("[PriChkedDate]", "")
                             End If
-                            If drnum(0)("ActionName") = "Cancel" Then
+                            If drnum(0)("ActionName").ToString() = "Cancel" Then
                                 If Not IsDBNull(drnum(0)("TSD_EDDATE")) Then
                                     result = result.Replace("[CanceDate]", New GenFunction().GetDateString(drnum(0)("TSD_EDDATE"), "dd/MM/yyyy hh:mm:ss tt"))
                                 Else
@@ -461,7 +461,7 @@ Partial Public Class LabResult_ResultEditLogView
                             Else
                                 result = result.Replace("[PriChkedDate]", "")
                             End If
-                            If drnum(0)("ActionName") = "Cancel" Then
+                            If drnum(0)("ActionName").ToString() = "Cancel" Then
                                 If Not IsDBNull(drnum(0)("TSD_EDDATE")) Then
                                     result = result.Replace("[CanceDate]", New GenFunction().GetDateString(drnum(0)("TSD_EDDATE"), "dd/MM/yyyy hh:mm:ss tt"))
                                 Else

@@ -7,7 +7,7 @@ Public Class HistopathologyLogTests
     Private Shared Function SeedReport() As String
         Dim line As String = NewInvoiceLine()
         Const insert As String = "INSERT INTO histopathology_edit_log (bmc_slno, bmc_cnt, test_pd_code, main_pd_code, hpd_eddate, hpc_doctor, hdc_hosp, hpd_recvd, hpd_reporton, lab_no, hpc_specimen, hpc_history, hpc_clinical, hpc_macroscopic, hpc_microscopic, hpc_diagnosis, hdc_comment, hdc_commentdetl, hdc_additional, done_by, edusname) " &
-            "VALUES (@p0, '2', 'HPE', 'PATH', @p1, 'Dr. Rao', 'City Hospital', '2026-12-01 11:00:00', '2026-12-05 04:30:00', @p2, '2', 'Lump for 3 months', 'Fibroadenoma?', 'Grey-white nodule', 'Benign ducts', @p3, 'Reviewed', 'by two pathologists', @p4, 'Dr. Iyer', @p5)"
+            "VALUES (@p0, '2', 'HPE', 'PATH', @p1, 'Dr. Rao', 'City Hospital', '2026-12-01 11:00:00', '2026-12-05 04:30:00', @p2, '2', 'Lump <3 cm for 3 months', 'Fibroadenoma?', 'Grey-white nodule', 'Benign ducts', @p3, 'Reviewed', 'by two pathologists', @p4, 'Dr. Iyer', @p5)"
         Run(insert, line, New Date(2026, 12, 5, 16, 0, 0), "HP-1", "Fibroadenoma", Nothing, "sona")
         Run(insert, line, New Date(2026, 12, 6, 9, 10, 0), "HP-2", "Fibroadenoma, left breast", "Correlate clinically", "vimal")
         Run(insert, line, New Date(2026, 12, 7, 12, 0, 0), "HP-3", "Phyllodes tumour", Nothing, "sona")
@@ -38,7 +38,7 @@ Public Class HistopathologyLogTests
         Assert.Equal("No. of Specimens" & ChrW(160) & ChrW(160) & ChrW(160) & ":", page.Field("logNoOfSpecimenHead"))
         Assert.Equal("2", page.Field("logNoOfSpecimen"))
         Assert.StartsWith("Clinical History", page.Field("logClinicalHistoryHead"))
-        Assert.Equal("Lump for 3 months", page.Field("logClinicalHistory"))
+        Assert.Contains(">Lump &lt;3 cm for 3 months<", page.PrintArea)
         Assert.Contains("<tr style=""display:none;""><td id=""logClinicalImpressionHead""></td><td id=""logClinicalImpression""></td></tr>", page.PrintArea)
         Assert.StartsWith("Gross Description", page.Field("logGrossDescriptionHead"))
         Assert.StartsWith("Microscopic Description", page.Field("logMicroDescriptionHead"))
@@ -64,6 +64,7 @@ Public Class HistopathologyLogTests
         page.Click("btnMoveFirst")
         Assert.Equal("HP-1", page.Field("logLabNo"))
         Assert.Equal("", page.Field("logAditionalCommets"))
+        Assert.Contains(">Lump &lt;3 cm for 3 months<", page.PrintArea)
         Assert.Equal("x x o o", page.Buttons)
 
         page.Click("btnMoveNext")

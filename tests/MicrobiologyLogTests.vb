@@ -56,7 +56,9 @@ Public Class MicrobiologyLogTests
 
     <Fact>
     Public Sub AVersionWithoutAntibioticsHasNoSensitivityTable()
-        Dim page = LogPage.Open(Query(SeedCulture(), 1))
+        Dim line As String = SeedCulture()
+        Run("UPDATE micro_result_log SET smc_desc = NULL, doneby = NULL WHERE bmc_slno = @p0 AND mrd_eddate = '2026-12-03 15:30:00'", line)
+        Dim page = LogPage.Open(Query(line, 1))
 
         Assert.Equal("MICROBIOLOGY", page.Field("logTestGroup"))
         Assert.Equal("", page.Field("logSmearLabel"))
@@ -66,6 +68,8 @@ Public Class MicrobiologyLogTests
         Assert.Equal("<ol><li>E. coli</li></ol>", page.Field("logOrganisms"))
         Assert.Equal("", page.Field("logAntibiotics"))
         Assert.Equal("anu", page.Field("logCheckedBy"))
+        Assert.Equal("", page.Field("logSpecimenName"))
+        Assert.Equal("", page.Field("logDoneBy"))
         Assert.DoesNotMatch("\[\w+\]", page.PrintArea)
     End Sub
 

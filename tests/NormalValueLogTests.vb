@@ -1,13 +1,13 @@
 Public Class NormalValueLogTests
 
-    ''' <summary>Three versions of one result: numeric, cancelled with a text result, numeric again.</summary>
+    ''' <summary>Three versions of one result: numeric, cancelled with a text result, numeric again with no action.</summary>
     Private Shared Function SeedResult() As String
         Dim line As String = NewInvoiceLine()
         Const insert As String = "INSERT INTO normal_value_edit_log (bmc_slno, bmc_cnt, test_pd_code, main_pd_code, tsd_eddate, tsn_result, tsc_result, tsn_normal, tsc_normal, panic, entreduser, tsd_entdate, chkuser, tsd_checkdate, fchkuser, tsd_fcheckdate, actionname, edituser, tsc_reason) " &
             "VALUES (@p0, '1', 'GLU', 'BIO', @p1, @p2, @p3, @p4, @p5, @p6, 'ravi', '2026-12-02 09:00:00', @p7, @p8, @p9, @p10, @p11, @p12, @p13)"
         Run(insert, line, New Date(2026, 12, 2, 10, 0, 0), 5.2D, Nothing, "3.5 - 5.5", Nothing, "> 7", "anu", New Date(2026, 12, 2, 9, 30, 0), "joy", New Date(2026, 12, 2, 9, 15, 0), "Edit", "ravi", "typing slip")
         Run(insert, line, New Date(2026, 12, 3, 14, 5, 9), Nothing, "Positive", Nothing, "Negative", Nothing, Nothing, Nothing, Nothing, Nothing, "Cancel", "meena", "wrong sample")
-        Run(insert, line, New Date(2026, 12, 4, 8, 0, 0), 6.1D, Nothing, "3.5 - 5.5", "<2 & >8", "> 7", "anu", New Date(2026, 12, 4, 9, 30, 0), Nothing, Nothing, "Edit", "anu", "recheck")
+        Run(insert, line, New Date(2026, 12, 4, 8, 0, 0), 6.1D, Nothing, "3.5 - 5.5", "<2 & >8", "> 7", "anu", New Date(2026, 12, 4, 9, 30, 0), Nothing, Nothing, Nothing, "anu", "recheck")
         Return line
     End Function
 
@@ -33,6 +33,11 @@ Public Class NormalValueLogTests
         Assert.Equal("Cancel", page.Field("logAction"))
         Assert.Equal("wrong sample", page.Field("logReason"))
         Assert.Equal("o o o o", page.Buttons)
+
+        Dim noAction = LogPage.Open(Query(SeedResult(), "04/12/2026 08:00:00 AM"))
+        Assert.Equal("6.1", noAction.Field("logResult"))
+        Assert.Equal("", noAction.Field("logAction"))
+        Assert.Equal("", noAction.Field("logCancelDate"))
     End Sub
 
     <Fact>
@@ -58,6 +63,7 @@ Public Class NormalValueLogTests
         Assert.Equal("6.1", page.Field("logResult"))
         Assert.Equal("3.5 - 5.5", page.Field("logNormalValue"))
         Assert.Equal("", page.Field("logCancelDate"))
+        Assert.Equal("", page.Field("logAction"))
         Assert.Equal("recheck", page.Field("logReason"))
         Assert.Equal("o o x x", page.Buttons)
 

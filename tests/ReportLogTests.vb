@@ -51,6 +51,7 @@ Public Class ReportLogTests
         Assert.Equal("Aspirate", page.Field("logReport"))
         Assert.Equal("<b>BONE MARROW REPORT</b>", page.Field("logHeading"))
         Assert.Equal("<p>Cellular marrow</p>", page.Field("logDetails"))
+        Assert.Contains("&lt;p&gt;Cellular marrow&lt;/p&gt;", page.PrintArea)
         Assert.Equal("Dr. Paul", page.Field("logDoneBy"))
         Assert.Equal("user0", page.Field("logEditedBy"))
         Assert.Equal("01/12/2026 09:00:00 AM", page.Field("logEnteredDate"))
@@ -63,12 +64,12 @@ Public Class ReportLogTests
     <Fact>
     Public Sub UrineMicroscopyOpensAndSteps()
         Dim line = SeedResult("urine_micro_result", "urine_micro_result_log", "urc_slno, eddate, eduscode, testname, urc_pus, urc_rbc, urc_epith, urc_crystal, urc_cast, urc_parasite, remarks",
-                              {"Urine Routine", "2-4", "Nil", "1-2", "Calcium oxalate", "Nil", "Nil", "Clear"},
+                              {"Urine Routine", "<5", "Nil", "1-2", "Calcium oxalate", "Nil", "Nil", "Clear"},
                               {"Urine Routine", "8-10", "Nil", "1-2", "Nil", "Granular", "Nil", Nothing})
         Dim page = LogPage.Open(Query("U", line))
 
         Assert.Equal("Urine Routine", page.Field("logTestName"))
-        Assert.Equal("Pus Cells|RBC Cells|Epith Cells|Crystal Cells|Cast Cells|Parasite Cells|2-4|Nil|1-2|Calcium oxalate|Nil|Nil|Remarks:|Clear", ResultCells(page))
+        Assert.Equal("Pus Cells|RBC Cells|Epith Cells|Crystal Cells|Cast Cells|Parasite Cells|<5|Nil|1-2|Calcium oxalate|Nil|Nil|Remarks:|Clear", ResultCells(page))
         StepThroughTwoVersions(page, AddressOf ResultCells)
         page.Click("btnMoveLast")
         Assert.Equal("Pus Cells|RBC Cells|Epith Cells|Crystal Cells|Cast Cells|Parasite Cells|8-10|Nil|1-2|Nil|Granular|Nil|Remarks:", ResultCells(page))
