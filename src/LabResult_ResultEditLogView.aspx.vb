@@ -32,7 +32,7 @@ Partial Public Class LabResult_ResultEditLogView
             ' letter picks the template and the loader. Types with an empty Case draw nothing.
             Select Case Request.Item("ResultType").ToUpper
                 Case "N", "X", "I"
-                    DrowLog_NormalValueEdit(Request.Item("BmcSlno"))
+                    DrawLog_NormalValueEdit(Request.Item("BmcSlno"))
                 Case "A", "B"
                 Case "D"
                     DrawDlogPrint(Request.Item("BmcSlno"), Request.Item("BmcCnt"), Request.Item("TestPdCode"))
@@ -42,7 +42,7 @@ Partial Public Class LabResult_ResultEditLogView
                 Case "H", "K", "J"
                     DrawHistopathologyresult(Request.Item("BmcSlno"), Request.Item("EditDate"), Request.Item("BmcCnt"), Request.Item("TestPdCode"))
                 Case "M", "L", "P", "C"
-                    DrowMLPClogPrint(Request.Item("BmcSlno"), Request.Item("EditDate"), Request.Item("BmcCnt"), Request.Item("TestPdCode"))
+                    DrawMLPClogPrint(Request.Item("BmcSlno"), Request.Item("EditDate"), Request.Item("BmcCnt"), Request.Item("TestPdCode"))
                 Case "P"
                 Case "R"
                 Case "S"
@@ -91,7 +91,7 @@ Partial Public Class LabResult_ResultEditLogView
     End Sub
 #End Region
 #Region "NormalValueEdit"
-    Private Sub DrowLog_NormalValueEdit(ByVal BmcSlno As String)
+    Private Sub DrawLog_NormalValueEdit(ByVal BmcSlno As String)
         Dim _dt As New DataTable
         Dim _FileData As String = ""
         Dim sb As New StringBuilder

@@ -24,7 +24,7 @@ Partial Class LabResult_ResultEditLogView
     ''' header, the organism lists and the antibiotic sensitivity table, then shows the page in
     ''' PrintAreaDiv.
     ''' </summary>
-    Private Sub DrowMLPClogInfo(ByVal BmcSlno As String, ByVal EditDate As String, ByVal BmcCnt As String, ByVal TestPdCode As String)
+    Private Sub DrawMLPClogInfo(ByVal BmcSlno As String, ByVal EditDate As String, ByVal BmcCnt As String, ByVal TestPdCode As String)
         Try
             Dim strPath As String
             Dim report As StringBuilder

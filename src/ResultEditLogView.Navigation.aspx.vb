@@ -31,14 +31,14 @@ Partial Public Class LabResult_ResultEditLogView
             ' For these types this handler does not move the position itself; the move code "MF",
             ' "ML", "MN" or "MP" tells the draw routine which way to go.
             Case "N", "X", "I" ' N: Normal Values, X: lab rerun change, I: Histopathological Results
-                DrowNormalValueEditLog(hidCount.Value.Trim, "MF")
+                DrawNormalValueEditLog(hidCount.Value.Trim, "MF")
                 Exit Select
 
             ' For these types the position lives in hidCurrentSel, and the draw call takes no
             ' index, so the hidden field is set before the call.
             Case "M", "L", "P", "C"
                 hidCurrentSel.Value = 0
-                DrowMLPClogInfo(Request("BmcSlno"), Request("EditDate"), Request("BmcCnt"), Request("TestPdCode"))
+                DrawMLPClogInfo(Request("BmcSlno"), Request("EditDate"), Request("BmcCnt"), Request("TestPdCode"))
                 Exit Select
 
             Case "H", "K", "J"
@@ -65,13 +65,13 @@ Partial Public Class LabResult_ResultEditLogView
     Protected Sub btnMoveLast_ServerClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnMoveLast.ServerClick
         Select Case Request("ResultType").ToUpper
             Case "N", "X", "I" ' N: Normal Values, X: lab rerun change, I: Histopathological Results
-                DrowNormalValueEditLog(hidCount.Value.Trim, "ML")
+                DrawNormalValueEditLog(hidCount.Value.Trim, "ML")
                 Exit Select
 
             Case "M", "L", "P", "C"
                 ' Jumps to the index stored by the last load, which is the row count minus one.
                 hidCurrentSel.Value = Trim(hidLastSel.Value)
-                DrowMLPClogInfo(Request("BmcSlno"), Request("EditDate"), Request("BmcCnt"), Request("TestPdCode"))
+                DrawMLPClogInfo(Request("BmcSlno"), Request("EditDate"), Request("BmcCnt"), Request("TestPdCode"))
                 Exit Select
 
             Case "H", "K", "J"
@@ -97,7 +97,7 @@ Partial Public Class LabResult_ResultEditLogView
         Select Case Request("ResultType").ToUpper
 
             Case "N", "X", "I" ' N: Normal Values, X: lab rerun change, I: Histopathological Results
-                DrowNormalValueEditLog(hidCount.Value.Trim, "MN")
+                DrawNormalValueEditLog(hidCount.Value.Trim, "MN")
                 Exit Select
 
             Case "M", "L", "P", "C"
@@ -105,7 +105,7 @@ Partial Public Class LabResult_ResultEditLogView
                 ' is redrawn and the index stays as it is.
                 If Val(Trim(hidCurrentSel.Value)) < Val(Trim(hidLastSel.Value)) Then
                     hidCurrentSel.Value = Val(Trim(hidCurrentSel.Value)) + 1
-                    DrowMLPClogInfo(Request("BmcSlno"), Request("EditDate"), Request("BmcCnt"), Request("TestPdCode"))
+                    DrawMLPClogInfo(Request("BmcSlno"), Request("EditDate"), Request("BmcCnt"), Request("TestPdCode"))
                 End If
                 Exit Select
             Case "H", "K", "J"
@@ -143,7 +143,7 @@ Partial Public Class LabResult_ResultEditLogView
         Select Case Request("ResultType").ToUpper
 
             Case "N", "X", "I" ' N: Normal Values, X: lab rerun change, I: Histopathological Results
-                DrowNormalValueEditLog(hidCount.Value.Trim, "MP")
+                DrawNormalValueEditLog(hidCount.Value.Trim, "MP")
                 Exit Select
 
             Case "M", "L", "P", "C"
@@ -151,7 +151,7 @@ Partial Public Class LabResult_ResultEditLogView
                 ' unchanged.
                 If Val(Trim(hidCurrentSel.Value)) > 0 Then
                     hidCurrentSel.Value = Val(Trim(hidCurrentSel.Value)) - 1
-                    DrowMLPClogInfo(Request("BmcSlno"), Request("EditDate"), Request("BmcCnt"), Request("TestPdCode"))
+                    DrawMLPClogInfo(Request("BmcSlno"), Request("EditDate"), Request("BmcCnt"), Request("TestPdCode"))
                 End If
                 Exit Select
 
@@ -189,7 +189,7 @@ Partial Public Class LabResult_ResultEditLogView
     ''' Loads the list of edit dates for the result, sets the starting and last positions, then
     ''' shows the chosen version.
     ''' </summary>
-    Private Sub DrowMLPClogPrint(ByVal BmcSlno As String, ByVal EditDate As String, ByVal BmcCnt As String, ByVal TestPdCode As String)
+    Private Sub DrawMLPClogPrint(ByVal BmcSlno As String, ByVal EditDate As String, ByVal BmcCnt As String, ByVal TestPdCode As String)
         Dim dtLogDate As New DataTable, dtSlnoDate As New DataTable
         Dim objGenFun As New GenFunction, CurPos As Integer = 0, _endDate As Date = Nothing
         Try
@@ -214,7 +214,7 @@ Partial Public Class LabResult_ResultEditLogView
             hidLastSel.Value = dtSlnoDate.Rows.Count - 1
             ' ViewState sends the table with the page, so it is still there on later postbacks.
             ViewState("SerailsDts") = dtSlnoDate
-            DrowMLPClogInfo(BmcSlno, EditDate, BmcCnt, TestPdCode)
+            DrawMLPClogInfo(BmcSlno, EditDate, BmcCnt, TestPdCode)
 
         Catch ex As Exception
             ' Errors are logged and not rethrown, so the page still renders.

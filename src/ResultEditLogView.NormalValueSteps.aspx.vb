@@ -16,15 +16,14 @@ Partial Public Class LabResult_ResultEditLogView
     'Code Added Date 23/05/2012
 #Region "Log file"
     ''' <summary>
-    ''' Renders one edit-log entry into PrintAreaDiv. Tyep "MF" picks rownum 1, "ML" picks the
+    ''' Renders one edit-log entry into PrintAreaDiv. Type "MF" picks rownum 1, "ML" picks the
     ''' rownum equal to the row count, "MN" picks the entry after hidCount and "MP" the one before
-    ''' it. Any other Tyep leaves PrintAreaDiv as it was.
+    ''' it. Any other type leaves PrintAreaDiv as it was.
     ''' </summary>
-    Private Sub DrowNormalValueEditLog(ByVal Index As Integer, ByVal Tyep As String)
+    Private Sub DrawNormalValueEditLog(ByVal Index As Integer, ByVal type As String)
         Dim Gen As New GenFunction
         Try
-            Dim LocalChnage As String = Tyep
-            Select Case LocalChnage
+            Select Case type
                 Case "MF"
                     Dim dtInvCode As New DataTable
                     Dim result As String = ""
