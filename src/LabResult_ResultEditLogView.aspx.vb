@@ -18,7 +18,6 @@ Partial Public Class LabResult_ResultEditLogView
 
 #End Region
     Private _genFun As New GenFunction
-    Private decimalCount As Decimal
 
 #Region "Page Load"
 
@@ -63,8 +62,6 @@ Partial Public Class LabResult_ResultEditLogView
     ''' they were.
     ''' </summary>
     Private Sub PatientInformation(ByVal bmcslno As String, ByRef _FileData As String)
-        Dim age As String = ""
-        Dim sex As String = ""
         Dim data2 As Object = New LabResultBLL().GetPatientInfoForEditLog(bmcslno)
         Try
             If Not IsNothing(data2) Then
@@ -94,9 +91,7 @@ Partial Public Class LabResult_ResultEditLogView
     Private Sub DrawLog_NormalValueEdit(ByVal BmcSlno As String)
         Dim _dt As New DataTable
         Dim _FileData As String = ""
-        Dim sb As New StringBuilder
         Dim _genFile As New GenFunction
-        sb.Append("")
 
         Dim objReader As StreamReader
         Try
@@ -118,9 +113,7 @@ Partial Public Class LabResult_ResultEditLogView
             Dim _date As Date
             ' If EditDate cannot be parsed, _date keeps the default Date value and the query still
             ' runs with it.
-            If _genFile.ConvertToDate(_strdate, _date) = False Then
-                Dim _intd = 0
-            End If
+            _genFile.ConvertToDate(_strdate, _date)
 
             _dt = New LabResultBLL().getNormalValueEditResult(BmcSlno, _testcode, _maincde, _bmccnt, _date)
             ' The table is kept in view state so it travels with the page.

@@ -7,23 +7,17 @@ Imports Cylaza.Sysatro.CAS.Domain
 Partial Class LabResult_ResultEditLogView
     Inherits System.Web.UI.Page
 
-    'Function section starting.
     Private Sub DrawDlogInfo(ByVal BmcSlno As String)
 
         ' Fills the Log_Dtype.html template with one edit-log row, picked by the index in
         ' hidCurrentSel, and writes it into PrintAreaDiv. Any exception shows the error popup, is
         ' logged, and leaves PrintAreaDiv unchanged.
         Try
-            Dim dtGen As New DataTable
-            Dim dtTest As New DataTable
-            Dim genFun As New GenFunction
             Dim success As String = ""
             Dim temp As String = ""
             Dim sb As New StringBuilder
-            sb.Append("")
             Dim resultLR As DataTable
             Dim SerialDt As New DataTable
-            Dim dtLRlog As DataTable
             Dim Fname As FileInfo
             Dim path As String
             path = Server.MapPath("~") & "\LabResult\html\Logs\"
@@ -40,7 +34,6 @@ Partial Class LabResult_ResultEditLogView
             SerialDt = Me.ViewState("SerailsDts")
             ' A DBNull serial becomes an empty string before the lookup.
             success = If(IsDBNull(SerialDt.Rows(0).Item("DCC_SLNO")), "", SerialDt.Rows(0).Item("DCC_SLNO"))
-            dtLRlog = New DataTable
             resultLR = New LabResultBLL().GetDCLogDetails(success)
             If IsNothing(resultLR) = False AndAlso resultLR.Rows.Count > 0 Then
                 ' Holds the last valid row index, which is zero-based. For example, 3 log rows
@@ -119,11 +112,8 @@ Partial Class LabResult_ResultEditLogView
     ''' shows a warning when there is no usable history.
     ''' </summary>
     Private Sub DrawElogPrint(ByVal BmcSlno As String, ByVal BmcCnt As String, ByVal TestPdCode As String)
-        Dim SerialDt As New DataTable
         Dim dtELogDetails As New DataTable
         Dim genFun As New GenFunction
-        Dim success As Integer = 0
-        Dim LastEdited As Date = Nothing
         Try
             Dim SerailsDts As String = ""
             dtELogDetails = New LabResultBLL().GetSEMENANALYSISLogSerail(BmcSlno, TestPdCode, BmcCnt)

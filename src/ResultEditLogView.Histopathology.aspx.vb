@@ -26,9 +26,7 @@ Partial Class LabResult_ResultEditLogView
     Private Sub DrawHistopathologyresult(ByVal BmcSlno As String, ByVal EditDateString As String, ByVal BmcCnt As String, ByVal TestPdCode As String)
         Dim dt As New DataTable
         Dim strhtml As String = ""
-        Dim strBuild As New StringBuilder
         Dim GenFun As New GenFunction
-        strBuild.Append("")
         Try
             Dim strPath As String = Server.MapPath("~") & "\LabResult\html\Logs\"
             Dim fInfo As IO.FileInfo
@@ -39,11 +37,8 @@ Partial Class LabResult_ResultEditLogView
             strstream.Close()
             PatientInformation(BmcSlno, strhtml)
             Dim MnPdCode As String = Request("MainPdCode")
-            Dim rowIndex As Integer
             Dim dDateTime As DateTime
-            If New GenFunction().ConvertToDate(EditDateString, dDateTime, "dd/MM/yyyy hh:mm:ss tt") = False Then
-                rowIndex = 0
-            End If
+            GenFun.ConvertToDate(EditDateString, dDateTime, "dd/MM/yyyy hh:mm:ss tt")
             dt = New LabResultBLL().GetHistopathologyEditDetails(BmcSlno, TestPdCode, MnPdCode, BmcCnt)
             Me.ViewState("DATA") = dt
 

@@ -24,8 +24,6 @@ Partial Class LabResult_ResultEditLogView
 
                     Dim dtTemp As New DataTable
                     Dim Str As String = ""
-                    Dim sb As New StringBuilder
-                    sb.Append("")
                     Dim dataPath = Server.MapPath("~") & "\LabResult\html\Logs\"
                     Dim file As System.IO.FileInfo
                     file = New System.IO.FileInfo(dataPath & "Log_Histopathology.html")
@@ -246,8 +244,6 @@ Partial Class LabResult_ResultEditLogView
                 Case "ML"
                     Dim dtTemp As New DataTable
                     Dim Str As String = ""
-                    Dim sb As New StringBuilder
-                    sb.Append("")
                     Dim dataPath = Server.MapPath("~") & "\LabResult\html\Logs\"
                     Dim file As System.IO.FileInfo
                     file = New System.IO.FileInfo(dataPath & "Log_Histopathology.html")
@@ -471,8 +467,6 @@ Partial Class LabResult_ResultEditLogView
 
                     Dim dtTemp As New DataTable
                     Dim Str As String = ""
-                    Dim sb As New StringBuilder
-                    sb.Append("")
                     Dim dataPath = Server.MapPath("~") & "\LabResult\html\Logs\"
                     Dim file As System.IO.FileInfo
                     file = New System.IO.FileInfo(dataPath & "Log_Histopathology.html")
@@ -703,8 +697,6 @@ Partial Class LabResult_ResultEditLogView
 
                     Dim dtTemp As New DataTable
                     Dim Str As String = ""
-                    Dim sb As New StringBuilder
-                    sb.Append("")
                     Dim dataPath = Server.MapPath("~") & "\LabResult\html\Logs\"
                     Dim file As System.IO.FileInfo
                     file = New System.IO.FileInfo(dataPath & "Log_Histopathology.html")

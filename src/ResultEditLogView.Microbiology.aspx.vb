@@ -27,7 +27,6 @@ Partial Class LabResult_ResultEditLogView
     Private Sub DrawMLPClogInfo(ByVal BmcSlno As String, ByVal EditDate As String, ByVal BmcCnt As String, ByVal TestPdCode As String)
         Try
             Dim strPath As String
-            Dim report As StringBuilder
             Dim DtSerails As DataTable
             Dim DtResult As DataTable
             Dim DtTests As DataTable
@@ -40,8 +39,6 @@ Partial Class LabResult_ResultEditLogView
             Dim rec1 As Integer
 
             strPath = ""
-            report = New StringBuilder()
-            report.Append("")
             DtSerails = New DataTable()
             ' The template is read from LabResult\html\Logs under the application root.
             Dim strSavePath As String = Server.MapPath("~") & "\LabResult\html\Logs\"

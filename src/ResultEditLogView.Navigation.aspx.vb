@@ -190,7 +190,7 @@ Partial Public Class LabResult_ResultEditLogView
     ''' shows the chosen version.
     ''' </summary>
     Private Sub DrawMLPClogPrint(ByVal BmcSlno As String, ByVal EditDate As String, ByVal BmcCnt As String, ByVal TestPdCode As String)
-        Dim dtLogDate As New DataTable, dtSlnoDate As New DataTable
+        Dim dtSlnoDate As New DataTable
         Dim objGenFun As New GenFunction, CurPos As Integer = 0, _endDate As Date = Nothing
         Try
             ' The edit date must match day-first text with a 12-hour clock and an AM/PM marker. If

@@ -27,8 +27,6 @@ Partial Public Class LabResult_ResultEditLogView
                 Case "MF"
                     Dim dtInvCode As New DataTable
                     Dim result As String = ""
-                    Dim sbResult As New StringBuilder
-                    sbResult.Append("")
                     ' The template is read from disk on every call, so a change to
                     ' Log_NormalValueEdit.html shows on the next navigation.
                     Dim directory As String = Server.MapPath("~") + "\LabResult\html\Logs\"
@@ -173,8 +171,6 @@ Partial Public Class LabResult_ResultEditLogView
                 Case "ML"
                     Dim dtInvCode As New DataTable
                     Dim result As String = ""
-                    Dim sbResult As New StringBuilder
-                    sbResult.Append("")
                     Dim directory As String = Server.MapPath("~") + "\LabResult\html\Logs\"
                     Dim file As New FileInfo(directory + "Log_NormalValueEdit.html")
                     Dim st As StreamReader = file.OpenText
@@ -289,8 +285,6 @@ Partial Public Class LabResult_ResultEditLogView
                 Case "MN"
                     Dim dtInvCode As New DataTable
                     Dim result As String = ""
-                    Dim sbResult As New StringBuilder
-                    sbResult.Append("")
                     Dim directory As String = Server.MapPath("~") + "\LabResult\html\Logs\"
                     Dim file As New FileInfo(directory + "Log_NormalValueEdit.html")
                     Dim st As StreamReader = file.OpenText
@@ -407,8 +401,6 @@ Partial Public Class LabResult_ResultEditLogView
                 Case "MP"
                     Dim dtInvCode As New DataTable
                     Dim result As String = ""
-                    Dim sbResult As New StringBuilder
-                    sbResult.Append("")
                     Dim directory As String = Server.MapPath("~") + "\LabResult\html\Logs\"
                     Dim file As New FileInfo(directory + "Log_NormalValueEdit.html")
                     Dim st As StreamReader = file.OpenText

@@ -10,13 +10,8 @@ Partial Public Class LabResult_ResultEditLogView
 
     Private Sub DrawFlogInfo(BmcSlno As String)
         Try
-            Dim dtTData As New DataTable
-            Dim dtTempTData As New DataTable
-            Dim _objGen As New GenFunction
             Dim slno As String = ""
             Dim htmlDiv As String = ""
-            Dim dvTww As New StringBuilder
-            dvTww.Append("")
             Dim SerailsDst As New DataTable
             Dim RptName As String
             RptName = Server.MapPath("~") + "\LabResult\html\Logs\"
@@ -27,7 +22,6 @@ Partial Public Class LabResult_ResultEditLogView
             PatientInformation(BmcSlno, htmlDiv)
             SerailsDst = ViewState("SerailsDts")
             slno = If(IsDBNull(SerailsDst.Rows(0).Item("RPC_SLNO")), "", SerailsDst.Rows(0).Item("RPC_SLNO"))
-            Dim dtTestinfo As New DataTable
             Dim htmlLogDetails As DataTable = (New LabResultBLL).GetFreeFormLogDetails(slno)
             If (Not IsNothing(htmlLogDetails)) AndAlso htmlLogDetails.Rows.Count > 0 Then
                 hidLastSel.Value = htmlLogDetails.Rows.Count - 1
@@ -51,12 +45,9 @@ Partial Public Class LabResult_ResultEditLogView
     End Sub
 
     Private Sub DrawFlogPrint(BmcSlno As String, BmcCnt As String, TestPdCode As String)
-        Dim dt As New DataTable
         Dim slnos As New DataTable
 
         Dim _objGen As New GenFunction
-        Dim intCount As Integer = 0
-        Dim dtkk As New Date
 
         Try
             Dim sr As String = ""
@@ -79,12 +70,9 @@ Partial Public Class LabResult_ResultEditLogView
         End Try
     End Sub
     Private Sub DrawUlogPrint(BmcSlno As String, BmcCnt As String, TestPdCode As String)
-        Dim dt As New DataTable
         Dim slnos As New DataTable
 
         Dim _objGen As New GenFunction
-        Dim intCount As Integer = 0
-        Dim dtkk As New Date
 
         Try
             Dim sr As String = ""
@@ -109,13 +97,9 @@ Partial Public Class LabResult_ResultEditLogView
 
     Private Sub DrawUlogInfo(BmcSlno As String)
         Try
-            Dim dtTData As New DataTable
-            Dim dtTempTData As New DataTable
-            Dim _objGen As New GenFunction
             Dim slno As String = ""
             Dim htmlDiv As String = ""
             Dim dvTww As New StringBuilder
-            dvTww.Append("")
             Dim SerailsDst As New DataTable
             Dim RptName As String
             RptName = Server.MapPath("~") + "\LabResult\html\Logs\"
@@ -126,7 +110,6 @@ Partial Public Class LabResult_ResultEditLogView
             PatientInformation(BmcSlno, htmlDiv)
             SerailsDst = ViewState("SerailsDts")
             slno = If(IsDBNull(SerailsDst.Rows(0).Item("URC_SLNO")), "", SerailsDst.Rows(0).Item("URC_SLNO"))
-            Dim dtTestinfo As New DataTable
             Dim htmlLogDetails As DataTable = (New LabResultBLL).GetUrineMicroLogDetails(slno)
             If (Not IsNothing(htmlLogDetails)) AndAlso htmlLogDetails.Rows.Count > 0 Then
                 hidLastSel.Value = htmlLogDetails.Rows.Count - 1
@@ -183,11 +166,8 @@ Partial Public Class LabResult_ResultEditLogView
     End Sub
 
     Private Sub DrawDlogPrint(BmcSlno As String, BmcCnt As String, TestPdCode As String)
-        Dim dt As New DataTable
         Dim slnos As New DataTable
         Dim _objGen As New GenFunction
-        Dim intCount As Integer = 0
-        Dim dtkk As New Date
         Try
             Dim sr As String = ""
             slnos = (New LabResultBLL).GetDCLogSerail(BmcSlno, TestPdCode, BmcCnt)

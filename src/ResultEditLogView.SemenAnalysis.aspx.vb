@@ -12,13 +12,9 @@ Partial Public Class LabResult_ResultEditLogView
     Private Sub DrawElogInfo(ByVal BmcSlno As String)
         Dim _genFun As New GenFunction
         Try
-            Dim dtTests As DataTable = New DataTable()
-            Dim dtDetails As DataTable = New DataTable()
             Dim resin As String = ""
-            Dim testName As String = ""
             Dim htmlTxt As String = ""
             Dim TableLabReportData As New System.Text.StringBuilder
-            TableLabReportData.Append("")
             Dim dtBioTypes As DataTable
             dtBioTypes = New DataTable
             Dim strPath As String = Server.MapPath("~") & "\LabResult\html\Logs\"
@@ -29,7 +25,6 @@ Partial Public Class LabResult_ResultEditLogView
             PatientInformation(BmcSlno, htmlTxt)
             dtBioTypes = ViewState("SerailsDts")
             resin = If(IsDBNull(dtBioTypes.Rows(0)("SMN_SLNO")), "", dtBioTypes.Rows(0)("SMN_SLNO"))
-            Dim dtPmLogExtended As DataTable = New DataTable()
             Dim dtLogDts As DataTable = New LabResultBLL().GetSEMENANALYSISLogDetails(resin)
             If Not IsNothing(dtLogDts) AndAlso dtLogDts.Rows.Count > 0 Then
 
