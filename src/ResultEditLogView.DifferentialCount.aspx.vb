@@ -13,7 +13,7 @@ Partial Class LabResult_ResultEditLogView
         ' hidCurrentSel, and writes it into PrintAreaDiv. Any exception shows the error popup, is
         ' logged, and leaves PrintAreaDiv unchanged.
         Try
-            Dim success As String = ""
+            Dim slno As String = ""
             Dim temp As String = ""
             Dim sb As New StringBuilder
             Dim resultLR As DataTable
@@ -31,10 +31,10 @@ Partial Class LabResult_ResultEditLogView
 
             ' Reads the table that DrawElogPrint stores. If it is not in ViewState, Rows(0) throws
             ' and ends in the Catch.
-            SerialDt = Me.ViewState("SerailsDts")
+            SerialDt = Me.ViewState("SerialsDts")
             ' A DBNull serial becomes an empty string before the lookup.
-            success = If(IsDBNull(SerialDt.Rows(0).Item("DCC_SLNO")), "", SerialDt.Rows(0).Item("DCC_SLNO"))
-            resultLR = New LabResultBLL().GetDCLogDetails(success)
+            slno = If(IsDBNull(SerialDt.Rows(0).Item("DCC_SLNO")), "", SerialDt.Rows(0).Item("DCC_SLNO"))
+            resultLR = New LabResultBLL().GetDCLogDetails(slno)
             If IsNothing(resultLR) = False AndAlso resultLR.Rows.Count > 0 Then
                 ' Holds the last valid row index, which is zero-based. For example, 3 log rows
                 ' give 2.
@@ -115,19 +115,19 @@ Partial Class LabResult_ResultEditLogView
         Dim dtELogDetails As New DataTable
         Dim genFun As New GenFunction
         Try
-            Dim SerailsDts As String = ""
+            Dim slno As String = ""
             dtELogDetails = New LabResultBLL().GetSEMENANALYSISLogSerail(BmcSlno, TestPdCode, BmcCnt)
             ' No rows gives "No edit history found". A row whose SMN_SLNO is DBNull or empty gives
             ' "Unable to access edit history".
             If dtELogDetails.Rows.Count > 0 Then
-                SerailsDts = If(IsDBNull(dtELogDetails.Rows(0).Item("SMN_SLNO")), "", dtELogDetails.Rows(0).Item("SMN_SLNO"))
-                If Len(SerailsDts) > 0 Then
+                slno = If(IsDBNull(dtELogDetails.Rows(0).Item("SMN_SLNO")), "", dtELogDetails.Rows(0).Item("SMN_SLNO"))
+                If Len(slno) > 0 Then
                     ' Request("slno") checks the query string, form, cookies and server variables
                     ' in that order. The first match becomes the selected row index.
                     hidCurrentSel.Value = Request("slno")
                     ' Stored before drawing so the table is in ViewState for this request and for
                     ' later postbacks.
-                    Me.ViewState("SerailsDts") = dtELogDetails
+                    Me.ViewState("SerialsDts") = dtELogDetails
                     DrawElogInfo(BmcSlno)
                 Else
                     ' The message is inside a single-quoted JavaScript string, so any text added

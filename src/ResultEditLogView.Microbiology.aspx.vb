@@ -27,7 +27,7 @@ Partial Class LabResult_ResultEditLogView
     Private Sub DrawMLPClogInfo(ByVal BmcSlno As String, ByVal EditDate As String, ByVal BmcCnt As String, ByVal TestPdCode As String)
         Try
             Dim strPath As String
-            Dim DtSerails As DataTable
+            Dim DtSerials As DataTable
             Dim DtResult As DataTable
             Dim DtTests As DataTable
             Dim DtOrganisms As DataTable
@@ -39,7 +39,7 @@ Partial Class LabResult_ResultEditLogView
             Dim rec1 As Integer
 
             strPath = ""
-            DtSerails = New DataTable()
+            DtSerials = New DataTable()
             ' The template is read from LabResult\html\Logs under the application root.
             Dim strSavePath As String = Server.MapPath("~") & "\LabResult\html\Logs\"
             Dim fileInfo1 As New FileInfo(strSavePath & "Log_MLPCtypes.html")
@@ -53,13 +53,13 @@ Partial Class LabResult_ResultEditLogView
 
             ' hidCurrentSel holds the index of the selected row in this ViewState table. Its
             ' trimmed text is used as that row index throughout.
-            DtSerails = ViewState("SerailsDts")
+            DtSerials = ViewState("SerialsDts")
 
             DtTests = New DataTable
 
             ' The edit date passed here comes from the selected history row, not from the EditDate
             ' argument.
-            DtResult = New LabResultBLL().GetMLPClogDetail(BmcSlno, BmcCnt, TestPdCode, DtSerails.Rows(Trim(hidCurrentSel.Value))("MRD_EDDATE"))
+            DtResult = New LabResultBLL().GetMLPClogDetail(BmcSlno, BmcCnt, TestPdCode, DtSerials.Rows(Trim(hidCurrentSel.Value))("MRD_EDDATE"))
             ' If no result table comes back, no placeholder from here on is replaced, and the
             ' template is shown with those placeholders as they stand.
             If Not IsNothing(DtResult) Then
@@ -122,7 +122,7 @@ Partial Class LabResult_ResultEditLogView
                 strGrowth = ""
                 ' Organisms are looked up by the selected row's serial and edit date. This runs
                 ' even when the result table has no rows.
-                DtOrganisms = New LabResultBLL().GetMLPClogOrganisms(DtSerails.Rows(Trim(hidCurrentSel.Value))("MRC_SLNO"), DtSerails.Rows(Trim(hidCurrentSel.Value))("MRD_EDDATE"))
+                DtOrganisms = New LabResultBLL().GetMLPClogOrganisms(DtSerials.Rows(Trim(hidCurrentSel.Value))("MRC_SLNO"), DtSerials.Rows(Trim(hidCurrentSel.Value))("MRD_EDDATE"))
 
                 If (Not IsNothing(DtOrganisms)) AndAlso (DtOrganisms.Rows.Count > 0) Then
                     ' Organisms and growth are built as two parallel ordered lists, so item n of
@@ -144,14 +144,14 @@ Partial Class LabResult_ResultEditLogView
                 strPath = strPath.Replace("[Growth]", strGrowth)
 
                 strOrganism = ""
-                DtAntibiotics = New LabResultBLL().GetMLPClogAntibiotics(DtSerails.Rows(Trim(hidCurrentSel.Value))("MRC_SLNO"), DtSerails.Rows(Trim(hidCurrentSel.Value))("MRD_EDDATE"))
+                DtAntibiotics = New LabResultBLL().GetMLPClogAntibiotics(DtSerials.Rows(Trim(hidCurrentSel.Value))("MRC_SLNO"), DtSerials.Rows(Trim(hidCurrentSel.Value))("MRD_EDDATE"))
                 Dim edDt As String
-                edDt = Trim(DtSerails.Rows(Trim(hidCurrentSel.Value))("MRD_EDDATE"))
+                edDt = Trim(DtSerials.Rows(Trim(hidCurrentSel.Value))("MRD_EDDATE"))
                 ' The antibiotics are kept only if at least one row's edDt equals the selected
                 ' edit date, compared as text in the Select filter. When they are kept, every row
                 ' is rendered, not just the matching ones. Otherwise the whole sensitivity section
                 ' is removed.
-                If Not IsNothing(DtAntibiotics) AndAlso DtAntibiotics.Select("edDt='" & Trim(DtSerails.Rows(Trim(hidCurrentSel.Value))("MRD_EDDATE")) & "'").Count > 0 Then
+                If Not IsNothing(DtAntibiotics) AndAlso DtAntibiotics.Select("edDt='" & Trim(DtSerials.Rows(Trim(hidCurrentSel.Value))("MRD_EDDATE")) & "'").Count > 0 Then
                 Else
                     DtAntibiotics = Nothing
                     strPath = strPath.Replace("[AntibioticSensitivity]", "")

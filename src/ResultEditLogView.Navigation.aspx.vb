@@ -213,7 +213,7 @@ Partial Public Class LabResult_ResultEditLogView
             ' Zero-based last index, e.g. 5 edit dates give 4.
             hidLastSel.Value = dtSlnoDate.Rows.Count - 1
             ' ViewState sends the table with the page, so it is still there on later postbacks.
-            ViewState("SerailsDts") = dtSlnoDate
+            ViewState("SerialsDts") = dtSlnoDate
             DrawMLPClogInfo(BmcSlno, EditDate, BmcCnt, TestPdCode)
 
         Catch ex As Exception

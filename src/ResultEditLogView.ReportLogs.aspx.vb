@@ -12,7 +12,7 @@ Partial Public Class LabResult_ResultEditLogView
         Try
             Dim slno As String = ""
             Dim htmlDiv As String = ""
-            Dim SerailsDst As New DataTable
+            Dim SerialsDt As New DataTable
             Dim RptName As String
             RptName = Server.MapPath("~") + "\LabResult\html\Logs\"
             Dim fifoDet As New FileInfo(RptName & "Log_Ftype.html")
@@ -20,8 +20,8 @@ Partial Public Class LabResult_ResultEditLogView
             htmlDiv = Server.HtmlDecode(sr.ReadToEnd())
             sr.Close()
             PatientInformation(BmcSlno, htmlDiv)
-            SerailsDst = ViewState("SerailsDts")
-            slno = If(IsDBNull(SerailsDst.Rows(0).Item("RPC_SLNO")), "", SerailsDst.Rows(0).Item("RPC_SLNO"))
+            SerialsDt = ViewState("SerialsDts")
+            slno = If(IsDBNull(SerialsDt.Rows(0).Item("RPC_SLNO")), "", SerialsDt.Rows(0).Item("RPC_SLNO"))
             Dim htmlLogDetails As DataTable = (New LabResultBLL).GetFreeFormLogDetails(slno)
             If (Not IsNothing(htmlLogDetails)) AndAlso htmlLogDetails.Rows.Count > 0 Then
                 hidLastSel.Value = htmlLogDetails.Rows.Count - 1
@@ -50,20 +50,20 @@ Partial Public Class LabResult_ResultEditLogView
         Dim _objGen As New GenFunction
 
         Try
-            Dim sr As String = ""
+            Dim slno As String = ""
             slnos = (New LabResultBLL).GetFreeFormLogSerail(BmcSlno, TestPdCode, BmcCnt)
             If slnos.Rows.Count <= 0 Then
                 _objGen.RunScript(Me, "ShowError('Warning','No edit history found');", False)
                 Exit Sub
             End If
 
-            sr = If(IsDBNull(slnos.Rows(0).Item("RPC_SLNO")), "", slnos.Rows(0).Item("RPC_SLNO"))
-            If Len(sr) <= 0 Then
+            slno = If(IsDBNull(slnos.Rows(0).Item("RPC_SLNO")), "", slnos.Rows(0).Item("RPC_SLNO"))
+            If Len(slno) <= 0 Then
                 _objGen.RunScript(Me, "ShowError('Warning','Unable to access edit history');", False)
                 Exit Sub
             End If
             hidCurrentSel.Value = Request("slno")
-            ViewState("SerailsDts") = slnos
+            ViewState("SerialsDts") = slnos
             DrawFlogInfo(BmcSlno)
         Catch ex As Exception
             _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
@@ -75,20 +75,20 @@ Partial Public Class LabResult_ResultEditLogView
         Dim _objGen As New GenFunction
 
         Try
-            Dim sr As String = ""
+            Dim slno As String = ""
             slnos = (New LabResultBLL).GetUrineMicroLogSerail(BmcSlno, TestPdCode, BmcCnt)
             If slnos.Rows.Count <= 0 Then
                 _objGen.RunScript(Me, "ShowError('Warning','No edit history found');", False)
                 Exit Sub
             End If
 
-            sr = If(IsDBNull(slnos.Rows(0).Item("URC_SLNO")), "", slnos.Rows(0).Item("URC_SLNO"))
-            If Len(sr) <= 0 Then
+            slno = If(IsDBNull(slnos.Rows(0).Item("URC_SLNO")), "", slnos.Rows(0).Item("URC_SLNO"))
+            If Len(slno) <= 0 Then
                 _objGen.RunScript(Me, "ShowError('Warning','Unable to access edit history');", False)
                 Exit Sub
             End If
             hidCurrentSel.Value = Request("slno")
-            ViewState("SerailsDts") = slnos
+            ViewState("SerialsDts") = slnos
             DrawUlogInfo(BmcSlno)
         Catch ex As Exception
             _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
@@ -100,7 +100,7 @@ Partial Public Class LabResult_ResultEditLogView
             Dim slno As String = ""
             Dim htmlDiv As String = ""
             Dim dvTww As New StringBuilder
-            Dim SerailsDst As New DataTable
+            Dim SerialsDt As New DataTable
             Dim RptName As String
             RptName = Server.MapPath("~") + "\LabResult\html\Logs\"
             Dim fifoDet As New FileInfo(RptName & "Log_Utype.html")
@@ -108,8 +108,8 @@ Partial Public Class LabResult_ResultEditLogView
             htmlDiv = Server.HtmlDecode(sr.ReadToEnd())
             sr.Close()
             PatientInformation(BmcSlno, htmlDiv)
-            SerailsDst = ViewState("SerailsDts")
-            slno = If(IsDBNull(SerailsDst.Rows(0).Item("URC_SLNO")), "", SerailsDst.Rows(0).Item("URC_SLNO"))
+            SerialsDt = ViewState("SerialsDts")
+            slno = If(IsDBNull(SerialsDt.Rows(0).Item("URC_SLNO")), "", SerialsDt.Rows(0).Item("URC_SLNO"))
             Dim htmlLogDetails As DataTable = (New LabResultBLL).GetUrineMicroLogDetails(slno)
             If (Not IsNothing(htmlLogDetails)) AndAlso htmlLogDetails.Rows.Count > 0 Then
                 hidLastSel.Value = htmlLogDetails.Rows.Count - 1
@@ -169,20 +169,20 @@ Partial Public Class LabResult_ResultEditLogView
         Dim slnos As New DataTable
         Dim _objGen As New GenFunction
         Try
-            Dim sr As String = ""
+            Dim slno As String = ""
             slnos = (New LabResultBLL).GetDCLogSerail(BmcSlno, TestPdCode, BmcCnt)
             If slnos.Rows.Count <= 0 Then
                 _objGen.RunScript(Me, "ShowError('Warning','No edit history found');", False)
                 Exit Sub
             End If
 
-            sr = If(IsDBNull(slnos.Rows(0).Item("DCC_SLNO")), "", slnos.Rows(0).Item("DCC_SLNO"))
-            If Len(sr) <= 0 Then
+            slno = If(IsDBNull(slnos.Rows(0).Item("DCC_SLNO")), "", slnos.Rows(0).Item("DCC_SLNO"))
+            If Len(slno) <= 0 Then
                 _objGen.RunScript(Me, "ShowError('Warning','Unable to access edit history');", False)
                 Exit Sub
             End If
             hidCurrentSel.Value = Request("slno")
-            ViewState("SerailsDts") = slnos
+            ViewState("SerialsDts") = slnos
             DrawDlogInfo(BmcSlno)
         Catch ex As Exception
             _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")

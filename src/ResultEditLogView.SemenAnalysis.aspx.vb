@@ -12,20 +12,20 @@ Partial Public Class LabResult_ResultEditLogView
     Private Sub DrawElogInfo(ByVal BmcSlno As String)
         Dim _genFun As New GenFunction
         Try
-            Dim resin As String = ""
+            Dim slno As String = ""
             Dim htmlTxt As String = ""
             Dim TableLabReportData As New System.Text.StringBuilder
-            Dim dtBioTypes As DataTable
-            dtBioTypes = New DataTable
+            Dim dtSerials As DataTable
+            dtSerials = New DataTable
             Dim strPath As String = Server.MapPath("~") & "\LabResult\html\Logs\"
             Dim fileLog_EType As FileInfo = New FileInfo(strPath & "Log_Etype.html")
             Dim tmpSr As IO.StreamReader = fileLog_EType.OpenText
             htmlTxt = Server.HtmlDecode(tmpSr.ReadToEnd())
             tmpSr.Close()
             PatientInformation(BmcSlno, htmlTxt)
-            dtBioTypes = ViewState("SerailsDts")
-            resin = If(IsDBNull(dtBioTypes.Rows(0)("SMN_SLNO")), "", dtBioTypes.Rows(0)("SMN_SLNO"))
-            Dim dtLogDts As DataTable = New LabResultBLL().GetSEMENANALYSISLogDetails(resin)
+            dtSerials = ViewState("SerialsDts")
+            slno = If(IsDBNull(dtSerials.Rows(0)("SMN_SLNO")), "", dtSerials.Rows(0)("SMN_SLNO"))
+            Dim dtLogDts As DataTable = New LabResultBLL().GetSEMENANALYSISLogDetails(slno)
             If Not IsNothing(dtLogDts) AndAlso dtLogDts.Rows.Count > 0 Then
 
                 hidLastSel.Value = dtLogDts.Rows.Count - 1
