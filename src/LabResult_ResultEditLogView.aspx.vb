@@ -62,19 +62,19 @@ Partial Public Class LabResult_ResultEditLogView
     ''' they were.
     ''' </summary>
     Private Sub PatientInformation(ByVal bmcslno As String, ByRef _FileData As String)
-        Dim data2 As Object = New LabResultBLL().GetPatientInfoForEditLog(bmcslno)
+        Dim dtPatient As Object = New LabResultBLL().GetPatientInfoForEditLog(bmcslno)
         Try
-            If Not IsNothing(data2) Then
+            If Not IsNothing(dtPatient) Then
 
                 ' With no patient row, the tokens are blanked so the raw placeholders never reach
                 ' the page.
-                If data2.Rows.Count > 0 Then
+                If dtPatient.Rows.Count > 0 Then
 
-                    _FileData = _FileData.Replace("[PatientNo]", Server.HtmlEncode(IIf(Not IsDBNull(data2.Rows(0).Item("PT_NO")), data2.Rows(0).Item("PT_NO"), "")))
-                    _FileData = _FileData.Replace("[InvoiceNo]", Server.HtmlEncode(data2.Rows(0).Item("BM_NO")))
-                    _FileData = _FileData.Replace("[Name]", Server.HtmlEncode(data2.Rows(0).Item("ptc_name")))
+                    _FileData = _FileData.Replace("[PatientNo]", Server.HtmlEncode(IIf(Not IsDBNull(dtPatient.Rows(0).Item("PT_NO")), dtPatient.Rows(0).Item("PT_NO"), "")))
+                    _FileData = _FileData.Replace("[InvoiceNo]", Server.HtmlEncode(dtPatient.Rows(0).Item("BM_NO")))
+                    _FileData = _FileData.Replace("[Name]", Server.HtmlEncode(dtPatient.Rows(0).Item("ptc_name")))
                     ' The format is day-first with a 12-hour clock and an AM/PM designator.
-                    _FileData = _FileData.Replace("[InvoiceDate]", _genFun.GetDateString(data2.Rows(0).Item("BMD_DATE"), "dd/MM/yyyy hh:mm:ss tt"))
+                    _FileData = _FileData.Replace("[InvoiceDate]", _genFun.GetDateString(dtPatient.Rows(0).Item("BMD_DATE"), "dd/MM/yyyy hh:mm:ss tt"))
                 Else
                     _FileData = _FileData.Replace("[PatientNo]", (""))
                     _FileData = _FileData.Replace("[InvoiceNo]", "")

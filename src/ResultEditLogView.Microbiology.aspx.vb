@@ -41,13 +41,13 @@ Partial Class LabResult_ResultEditLogView
             strPath = ""
             DtSerials = New DataTable()
             ' The template is read from LabResult\html\Logs under the application root.
-            Dim strSavePath As String = Server.MapPath("~") & "\LabResult\html\Logs\"
-            Dim fileInfo1 As New FileInfo(strSavePath & "Log_MLPCtypes.html")
-            Dim strmdest As StreamReader = fileInfo1.OpenText()
+            Dim strLogsPath As String = Server.MapPath("~") & "\LabResult\html\Logs\"
+            Dim templateFile As New FileInfo(strLogsPath & "Log_MLPCtypes.html")
+            Dim strmReader As StreamReader = templateFile.OpenText()
             ' The template is HTML-decoded before any placeholder is replaced, so entity-encoded
             ' markup in the file becomes live markup.
-            strPath = Server.HtmlDecode(strmdest.ReadToEnd())
-            strmdest.Close()
+            strPath = Server.HtmlDecode(strmReader.ReadToEnd())
+            strmReader.Close()
 
             PatientInformation(BmcSlno, strPath)
 
@@ -93,7 +93,7 @@ Partial Class LabResult_ResultEditLogView
                         strPath = strPath.Replace("[tdcolfluidtype]", "")
                     End If
                     If Not IsDBNull(DtResult.Rows(0)("MRC_REMARKS")) Then
-                        strPath = strPath.Replace("[Remarks]", HtmlText(CStr(DtResult.Rows(0)("MRC_REMARKS"))))
+                        strPath = strPath.Replace("[Remarks]", HtmlText(DtResult.Rows(0)("MRC_REMARKS")))
                         strPath = strPath.Replace("[tdrmrks]", "Remarks")
                         strPath = strPath.Replace("[tdcolrmrks]", ":")
                     Else
@@ -108,12 +108,12 @@ Partial Class LabResult_ResultEditLogView
                         strPath = strPath.Replace("[TestGroup]", HtmlText(DtResult.Rows(0)("TESTGROUPNAME")))
 
                     End If
-                    strPath = strPath.Replace("[EditDate]", HtmlText(If(IsDBNull(DtResult.Rows(0)("MRD_EDDATE")), "", DtResult.Rows(0)("MRD_EDDATE"))))
-                    strPath = strPath.Replace("[EnteredDate]", HtmlText(If(IsDBNull(DtResult.Rows(0)("MRD_ENTDATE")), "", DtResult.Rows(0)("MRD_ENTDATE"))))
-                    strPath = strPath.Replace("[CheckDate]", HtmlText(If(IsDBNull(DtResult.Rows(0)("MRD_CHECKDATE")), "", DtResult.Rows(0)("MRD_CHECKDATE"))))
-                    strPath = strPath.Replace("[EditedBy]", HtmlText(If(IsDBNull(DtResult.Rows(0)("EditUser")), "", DtResult.Rows(0)("EditUser"))))
-                    strPath = strPath.Replace("[EnteredBy]", HtmlText(If(IsDBNull(DtResult.Rows(0)("EnteredUser")), "", DtResult.Rows(0)("EnteredUser"))))
-                    strPath = strPath.Replace("[CheckedBy]", HtmlText(If(IsDBNull(DtResult.Rows(0)("CheckUser")), "", DtResult.Rows(0)("CheckUser"))))
+                    strPath = strPath.Replace("[EditDate]", HtmlText(DtResult.Rows(0)("MRD_EDDATE")))
+                    strPath = strPath.Replace("[EnteredDate]", HtmlText(DtResult.Rows(0)("MRD_ENTDATE")))
+                    strPath = strPath.Replace("[CheckDate]", HtmlText(DtResult.Rows(0)("MRD_CHECKDATE")))
+                    strPath = strPath.Replace("[EditedBy]", HtmlText(DtResult.Rows(0)("EditUser")))
+                    strPath = strPath.Replace("[EnteredBy]", HtmlText(DtResult.Rows(0)("EnteredUser")))
+                    strPath = strPath.Replace("[CheckedBy]", HtmlText(DtResult.Rows(0)("CheckUser")))
                     strPath = strPath.Replace("[Doneby]", HtmlText(DtResult.Rows(0)("DONEBY")))
 
                 End If
@@ -140,7 +140,7 @@ Partial Class LabResult_ResultEditLogView
                 End If
 
                 ' With no organisms, both placeholders become empty strings.
-                strPath = strPath.Replace("[Organisms]", strOrganism.ToString())
+                strPath = strPath.Replace("[Organisms]", strOrganism)
                 strPath = strPath.Replace("[Growth]", strGrowth)
 
                 strOrganism = ""
@@ -195,7 +195,7 @@ Partial Class LabResult_ResultEditLogView
                         strOrganism = strOrganism & " </table>"
                         strOrganism = strOrganism & "<span><sup>*</sup><i><b>Sensitivity Code :- </b></i> <b>R</b>-Resistive,<b>S</b>-Sensitive,<b>MS</b>-Moderately Sesitive.</span>"
                         strOrganism = strOrganism & "</div>"
-                        strPath = strPath.Replace("[AntibioticSensitivity]", strOrganism.ToString())
+                        strPath = strPath.Replace("[AntibioticSensitivity]", strOrganism)
 
                         strOrganism = ""
 
@@ -237,7 +237,7 @@ Partial Class LabResult_ResultEditLogView
                 End If
                 ' When there are no antibiotics, strOrganism is still the empty string from the
                 ' earlier reset, so this clears the placeholder.
-                strPath = strPath.Replace("[MicrobiologyResult]", strOrganism.ToString())
+                strPath = strPath.Replace("[MicrobiologyResult]", strOrganism)
 
             End If
 

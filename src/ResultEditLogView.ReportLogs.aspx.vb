@@ -13,10 +13,10 @@ Partial Public Class LabResult_ResultEditLogView
             Dim slno As String = ""
             Dim htmlDiv As String = ""
             Dim SerialsDt As New DataTable
-            Dim RptName As String
-            RptName = Server.MapPath("~") + "\LabResult\html\Logs\"
-            Dim fifoDet As New FileInfo(RptName & "Log_Ftype.html")
-            Dim sr As StreamReader = fifoDet.OpenText
+            Dim logsPath As String
+            logsPath = Server.MapPath("~") + "\LabResult\html\Logs\"
+            Dim templateFile As New FileInfo(logsPath & "Log_Ftype.html")
+            Dim sr As StreamReader = templateFile.OpenText
             htmlDiv = Server.HtmlDecode(sr.ReadToEnd())
             sr.Close()
             PatientInformation(BmcSlno, htmlDiv)
@@ -101,10 +101,10 @@ Partial Public Class LabResult_ResultEditLogView
             Dim htmlDiv As String = ""
             Dim dvTww As New StringBuilder
             Dim SerialsDt As New DataTable
-            Dim RptName As String
-            RptName = Server.MapPath("~") + "\LabResult\html\Logs\"
-            Dim fifoDet As New FileInfo(RptName & "Log_Utype.html")
-            Dim sr As StreamReader = fifoDet.OpenText
+            Dim logsPath As String
+            logsPath = Server.MapPath("~") + "\LabResult\html\Logs\"
+            Dim templateFile As New FileInfo(logsPath & "Log_Utype.html")
+            Dim sr As StreamReader = templateFile.OpenText
             htmlDiv = Server.HtmlDecode(sr.ReadToEnd())
             sr.Close()
             PatientInformation(BmcSlno, htmlDiv)
