@@ -14,7 +14,7 @@ Partial Class LabResult_ResultEditLogView
         ' logged, and leaves PrintAreaDiv unchanged.
         Try
             Dim slno As String = ""
-            Dim temp As String = ""
+            Dim strhtml As String = ""
             Dim sb As New StringBuilder
             Dim resultLR As DataTable
             Dim SerialDt As New DataTable
@@ -25,9 +25,9 @@ Partial Class LabResult_ResultEditLogView
             Dim tr As StreamReader = Fname.OpenText
             ' The template is HTML-decoded once, before any placeholder is replaced, so the
             ' encoded data put in below is not decoded again.
-            temp = Server.HtmlDecode(tr.ReadToEnd)
+            strhtml = Server.HtmlDecode(tr.ReadToEnd)
             tr.Close()
-            PatientInformation(BmcSlno, temp)
+            PatientInformation(BmcSlno, strhtml)
 
             ' Reads the table that DrawElogPrint stores. If it is not in ViewState, Rows(0) throws
             ' and ends in the Catch.
@@ -41,7 +41,7 @@ Partial Class LabResult_ResultEditLogView
                 hidLastSel.Value = resultLR.Rows.Count - 1
                 ' The trimmed hidCurrentSel text is used as the row index. A blank, non-numeric or
                 ' out-of-range value throws and ends in the Catch.
-                temp = temp.Replace("[TestName]", HttpUtility.HtmlEncode(CStr(If(IsDBNull(resultLR.Rows(Trim(hidCurrentSel.Value)).Item("TESTNAME")) = True, "", resultLR.Rows(Trim(hidCurrentSel.Value)).Item("TESTNAME")))))
+                strhtml = strhtml.Replace("[TestName]", HtmlText(resultLR.Rows(Trim(hidCurrentSel.Value)).Item("TESTNAME")))
                 ' The ten header cells must stay in the same order as the ten value cells below.
                 sb.Append("<table style='margin-top: 5px;width:98%;'   cellspacing='0' cellpadding='0' >")
                 sb.Append("<thead>")
@@ -88,18 +88,18 @@ Partial Class LabResult_ResultEditLogView
                 sb.Append("</tbody>")
                 sb.Append("</table>")
                 ' sb holds only this table, so [LabresultData] gets nothing else.
-                temp = temp.Replace("[LabresultData]", sb.ToString)
-                temp = temp.Replace("[Doneby]", HttpUtility.HtmlEncode(CStr(If(IsDBNull(resultLR.Rows(Trim(hidCurrentSel.Value)).Item("DONEBY")) = True, "", resultLR.Rows(Trim(hidCurrentSel.Value)).Item("DONEBY")))))
-                temp = temp.Replace("[EditDate]", HttpUtility.HtmlEncode(CStr(If(IsDBNull(resultLR.Rows(Trim(hidCurrentSel.Value)).Item("EDDATE")) = True, "", resultLR.Rows(Trim(hidCurrentSel.Value)).Item("EDDATE")))))
-                temp = temp.Replace("[EnteredDate]", HttpUtility.HtmlEncode(CStr(If(IsDBNull(resultLR.Rows(Trim(hidCurrentSel.Value)).Item("ETDATE")) = True, "", resultLR.Rows(Trim(hidCurrentSel.Value)).Item("ETDATE")))))
-                temp = temp.Replace("[CheckDate]", HttpUtility.HtmlEncode(CStr(If(IsDBNull(resultLR.Rows(Trim(hidCurrentSel.Value)).Item("CHKDATE")) = True, "", resultLR.Rows(Trim(hidCurrentSel.Value)).Item("CHKDATE")))))
-                temp = temp.Replace("[EditedBy]", HttpUtility.HtmlEncode(CStr(If(IsDBNull(resultLR.Rows(Trim(hidCurrentSel.Value)).Item("EDUSCODE")) = True, "", resultLR.Rows(Trim(hidCurrentSel.Value)).Item("EDUSCODE")))))
-                temp = temp.Replace("[EnteredBy]", HttpUtility.HtmlEncode(CStr(If(IsDBNull(resultLR.Rows(Trim(hidCurrentSel.Value)).Item("ENUSCODE")) = True, "", resultLR.Rows(Trim(hidCurrentSel.Value)).Item("ENUSCODE")))))
-                temp = temp.Replace("[CheckedBy]", HttpUtility.HtmlEncode(CStr(If(IsDBNull(resultLR.Rows(Trim(hidCurrentSel.Value)).Item("CHKUSCODE")) = True, "", resultLR.Rows(Trim(hidCurrentSel.Value)).Item("CHKUSCODE")))))
+                strhtml = strhtml.Replace("[LabresultData]", sb.ToString)
+                strhtml = strhtml.Replace("[Doneby]", HtmlText(resultLR.Rows(Trim(hidCurrentSel.Value)).Item("DONEBY")))
+                strhtml = strhtml.Replace("[EditDate]", HtmlText(resultLR.Rows(Trim(hidCurrentSel.Value)).Item("EDDATE")))
+                strhtml = strhtml.Replace("[EnteredDate]", HtmlText(resultLR.Rows(Trim(hidCurrentSel.Value)).Item("ETDATE")))
+                strhtml = strhtml.Replace("[CheckDate]", HtmlText(resultLR.Rows(Trim(hidCurrentSel.Value)).Item("CHKDATE")))
+                strhtml = strhtml.Replace("[EditedBy]", HtmlText(resultLR.Rows(Trim(hidCurrentSel.Value)).Item("EDUSCODE")))
+                strhtml = strhtml.Replace("[EnteredBy]", HtmlText(resultLR.Rows(Trim(hidCurrentSel.Value)).Item("ENUSCODE")))
+                strhtml = strhtml.Replace("[CheckedBy]", HtmlText(resultLR.Rows(Trim(hidCurrentSel.Value)).Item("CHKUSCODE")))
             End If
             ' This also runs when there are no log rows. The template then shows its own
             ' placeholders, with only the patient details filled in.
-            PrintAreaDiv.InnerHtml = temp
+            PrintAreaDiv.InnerHtml = strhtml
         Catch ex As Exception
             _genFun.RunScript(Me, "ShowError('Error','Error on loading list');")
             _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message + " Exception Path : " + HttpContext.Current.Request.RawUrl, ex, "", "")
