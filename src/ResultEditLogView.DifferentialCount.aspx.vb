@@ -29,7 +29,7 @@ Partial Class LabResult_ResultEditLogView
             tr.Close()
             PatientInformation(BmcSlno, strhtml)
 
-            ' Reads the table that DrawElogPrint stores. If it is not in ViewState, Rows(0) throws
+            ' Reads the table that DrawDlogPrint stores. If it is not in ViewState, Rows(0) throws
             ' and ends in the Catch.
             SerialDt = Me.ViewState("SerialsDts")
             ' A DBNull serial becomes an empty string before the lookup.
